@@ -21,6 +21,12 @@ Partial Friend Class CarCrew
     ''' </summary>
     Protected Friend Group2 As List(Of GTA.Ped)
 
+    Friend Sub New(ByVal Logic As ThugLogic, ByVal Settings As WarTools.ThugSettings)
+        mLogic = Logic : mPS = Settings
+        Rand = New Random()
+        Blips = New List(Of GTA.Blip)
+    End Sub
+
     Friend ReadOnly Property CrewID() As String
         Get
             Return Me.mCrewID

@@ -84,7 +84,7 @@ Partial Public Class ThugLogic
     Dim StreetAgeCurrent As Integer = 0
     Dim StreetAgeMax As Integer = 0
 
-    Dim Meta As _Meta = Nothing
+    Friend Meta As _Meta = Nothing
 
 #End Region
 

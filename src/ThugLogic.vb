@@ -9,7 +9,6 @@ Partial Public Class ThugLogic
     Friend Shared MetaSync As New Object
     Friend Shared WorldSync As New Object
 
-    Friend Const CR As String = vbCrLf
     Friend Const CR2 As String = vbCrLf & vbCrLf
 
     '' Age increases over time, and increases the overall aggressivness level
@@ -215,6 +214,13 @@ Partial Public Class ThugLogic
         Catch ex As Exception
             '' Don't use LOG() that could cause a circular loop and crash agaain
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Handler of the settings' ConEvent: each message goes through CON.
+    ''' </summary>
+    Friend Sub GENERICEVENT_ProcessConEvent(ByVal ConData As String)
+        CON(ConData)
     End Sub
 
     ''' <summary>
