@@ -364,6 +364,7 @@ Partial Public Class ThugLogic
                         If BUG Then LOG(S & "Performing Car Crew meta collection.", False)
                         Me.Meta.CarCrews.Objects.ReleaseDistant(Me.PS.MaxStreetThugRetentionDistance)
                         Me.Meta.CarCrews.Objects.ReleaseDeads()
+                        Me.Meta.CarCrews.ReleaseDeadCrews()
                     End If
                     If BUG Then LOG(S & "Releasing Sync", False)
                 End SyncLock

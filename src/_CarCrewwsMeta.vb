@@ -45,6 +45,7 @@ Partial Public Class ThugLogic
                         Dim Car = Crew.Car
                         Dim Leader = Crew.Leader
                         If Exists(Car) Then
+                            Objects.Put(Car)
                             If CreateBlips Then
                                 Dim B As Blip = Nothing
                                 ' Each AttachBlip has its own Try so one failed blip does not stop
@@ -60,11 +61,13 @@ Partial Public Class ThugLogic
                                         B.Metadata.BlipType = BlipTypes.Car
                                         Car.Metadata.Blip = B
                                         Crew.Blips.Add(B)
+                                        Objects.mBlips.Add(B)
                                     Catch ex As Exception : LOG(MO, ex) : End Try
                                 End If : B = Nothing
                             End If
                         End If
                         If Exists(Leader) Then
+                            Objects.Put(Leader)
                             If CreateBlips Then
                                 Dim B As Blip = Nothing
                                 Try : B = Leader.AttachBlip
@@ -77,6 +80,7 @@ Partial Public Class ThugLogic
                                         ' GetBlip reads this ped-to-blip link.
                                         Leader.Metadata.Blip = B
                                         Crew.Blips.Add(B)
+                                        Objects.mBlips.Add(B)
                                     Catch ex As Exception : LOG(MO, ex) : End Try
                                 End If : B = Nothing
                             End If
@@ -87,6 +91,7 @@ Partial Public Class ThugLogic
                                 ' Skipping the leader keeps him at his single cyan blip instead of
                                 ' adding a second white one.
                                 If Exists(M) AndAlso M IsNot Leader Then
+                                    Objects.Put(M)
                                     If CreateBlips Then
                                         Dim B As Blip = Nothing
                                         Try : B = M.AttachBlip
@@ -98,6 +103,7 @@ Partial Public Class ThugLogic
                                                 B.Metadata.BlipType = BlipTypes.Ped
                                                 M.Metadata.Blip = B
                                                 Crew.Blips.Add(B)
+                                                Objects.mBlips.Add(B)
                                             Catch ex As Exception : LOG(MO, ex) : End Try
                                         End If : B = Nothing
                                     End If
@@ -117,7 +123,13 @@ Partial Public Class ThugLogic
                 Static MO As String = "ReleaseDeadCrews() "  '«-----««••••——— Meta Object ———••••»»-----»
                 Try
                     If BUG Then LOG(MO & "Total Crews pre: " & mCrews.Count.ToString)
+                    ' Each crew releases its dead; a crew with no living member leaves mCrews.
+                    For Each Crew As CarCrew In mCrews.ToArray
+                        Crew.ReleaseDeadCrew()
+                        If Crew.IsDead Then mCrews.Remove(Crew)
+                    Next
                     If BUG Then LOG(MO & "Total Crews post: " & mCrews.Count.ToString)
+                    Return True
                 Catch ex As Exception
                     LOG(MO, ex)
                 End Try

@@ -100,7 +100,8 @@ Module Host
         Say("peds: " & Peds.Count(Function(P) P.isAlive) & " alive, " & Peds.Count(Function(P) P.isDead) & " dead, " &
             Peds.Count(Function(P) P.isOnFire) & " on fire, " & Peds.Count(Function(P) P.isOnKillingSpree) & " on a killing spree")
         Dim Vehicles As Vehicle() = World.AllVehicles()
-        Say("cars: " & Vehicles.Length & ", crews' cars " & Vehicles.Count(Function(V) IsCrewCar(V)))
+        Dim Crews = Vehicles.Where(Function(V) IsCrewCar(V)).Select(Function(V) V.Position.ToString)
+        Say("cars: " & Vehicles.Length & ", crews' cars " & Crews.Count & If(Crews.Any, " at " & String.Join("; ", Crews), ""))
         Dim Blips = World.AllBlips().GroupBy(Function(B) B.Color).OrderBy(Function(G) G.Key).Select(Function(G) G.Key.ToString & " " & G.Count)
         Say("blips: " & If(Blips.Any, String.Join(", ", Blips), "none"))
     End Sub
