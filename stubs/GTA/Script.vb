@@ -16,6 +16,7 @@ Namespace GTA
         Friend ReadOnly Timers As New List(Of Timer)
         Private LastTick As DateTime = DateTime.Now
         Private Stopping As Boolean
+        Private RunningOn As Thread
         <ThreadStatic> Friend Shared Current As Script
         Private Shared ReadOnly Running As New List(Of Script)
 
@@ -97,6 +98,7 @@ Namespace GTA
                                     Catch ex As Exception
                                         Report(ScriptType.Name & " could not be constructed", ex)
                                     End Try
+                                    If Made IsNot Nothing Then Made.RunningOn = Thread.CurrentThread
                                     Constructed.Set()
                                     If Made IsNot Nothing Then Made.Run()
                                 End Sub)
@@ -116,14 +118,18 @@ Namespace GTA
             Next
         End Sub
 
-        ''' <summary>Host side: stops every script's thread after what it is doing now.</summary>
+        ''' <summary>Host side: stops every script's thread after what it is doing now, and waits for it.</summary>
         Public Shared Sub StopAll()
-            For Each S In Scripts
-                S.Stopping = True
-            Next
+            Dim All As Script() = Scripts
             SyncLock Running
                 Running.Clear()
             End SyncLock
+            For Each S In All
+                S.Stopping = True
+            Next
+            For Each S In All
+                If S.RunningOn IsNot Nothing AndAlso S.RunningOn IsNot Thread.CurrentThread Then S.RunningOn.Join(10000)
+            Next
         End Sub
 
         Public Shared ReadOnly Property Scripts As Script()
