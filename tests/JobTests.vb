@@ -127,12 +127,7 @@ Public Class JobTests
     <Fact>
     Public Sub Job06_UpkeepReleasesTheDeadAndDeletesWhatIsLeftBehind()
         Using S As New Session("Thug.UseExtraMayhem=False", "Thug.MaxStreetThugCanExist=2", "Thug.MaxCarCrews=1")
-            For I As Integer = 1 To 4
-                AddCivilian(45 + 5 * I)
-                AddCar(50 + 10 * I)
-            Next
-            S.WarOn()
-            Eventually(Function() S.Thug.Meta.StreetThugs.Objects.TotalPeds = 2 AndAlso S.Thug.Meta.CarCrews.TotalCrews = 1, "two thugs and a crew", 20)
+            WarWithTwoThugsAndACrew(S)
             Dim Dead As Ped = S.Thug.Meta.StreetThugs.Objects.mPeds(0)
             Dim Alive As Ped = S.Thug.Meta.StreetThugs.Objects.mPeds(1)
             Dim Crew As CarCrew = S.Thug.Meta.CarCrews.mCrews(0)
@@ -146,6 +141,16 @@ Public Class JobTests
             Eventually(Function() Not Alive.Exists AndAlso Not CType(Alive.Metadata.Blip, Blip).Exists AndAlso Not Crew.Leader.Exists AndAlso CrewBlips.All(Function(B) Not B.Exists), "the thug and the crew left behind deleted")
             Eventually(Function() S.Thug.Meta.CarCrews.TotalCrews = 1 AndAlso S.Thug.Meta.CarCrews.mCrews(0) IsNot Crew, "a new crew near the player", 20)
         End Using
+    End Sub
+
+    ''' <summary>Civilians and cars around the player, then the war until two street thugs and a crew are out.</summary>
+    Private Sub WarWithTwoThugsAndACrew(ByVal S As Session)
+            For I As Integer = 1 To 4
+                AddCivilian(45 + 5 * I)
+                AddCar(50 + 10 * I)
+            Next
+            S.WarOn()
+            Eventually(Function() S.Thug.Meta.StreetThugs.Objects.TotalPeds = 2 AndAlso S.Thug.Meta.CarCrews.TotalCrews = 1, "two thugs and a crew", 20)
     End Sub
 
     <Fact>
@@ -169,12 +174,7 @@ Public Class JobTests
     <Fact>
     Public Sub Job08_WarOffClearsWhatTheWarMade()
         Using S As New Session("Thug.UseExtraMayhem=False", "Thug.MaxStreetThugCanExist=2", "Thug.MaxCarCrews=1", "Thug.PedDensityNormal=2", "Player.HighSpeedRefresh=True", "Player.Invulnerable=True", "Player.InvulnerableFromFire=True")
-            For I As Integer = 1 To 4
-                AddCivilian(45 + 5 * I)
-                AddCar(50 + 10 * I)
-            Next
-            S.WarOn()
-            Eventually(Function() S.Thug.Meta.StreetThugs.Objects.TotalPeds = 2 AndAlso S.Thug.Meta.CarCrews.TotalCrews = 1, "two thugs and a crew", 20)
+            WarWithTwoThugsAndACrew(S)
             Dim Made As New List(Of Entity)(S.Thug.Meta.StreetThugs.Objects.mPeds)
             Made.Add(S.Thug.Meta.CarCrews.mCrews(0).Car)
             Made.AddRange(S.Thug.Meta.CarCrews.mCrews(0).Group2)
