@@ -37,6 +37,6 @@ Friend Class CarCrewBase
     ''' True unless the model's name is in PS.CrewCarExclusionList, which holds upper-cased names.
     ''' </summary>
     Friend Function IsSuitableCrewCar(ByVal ModelName As String) As Boolean
-        Return PS.CrewCarExclusionList Is Nothing OrElse Not PS.CrewCarExclusionList.Contains(ModelName.Trim.ToUpper)
+        Return Not PS.CrewCarExclusionList.Contains(ModelName.Trim.ToUpper)
     End Function
 End Class

@@ -16,35 +16,35 @@ Friend Class CommonBase
 
     Protected Friend Shared ReadOnly Property BUG As Boolean
         Get
-            Return mLogic IsNot Nothing AndAlso mLogic.BUG
+            Return mLogic.BUG
         End Get
     End Property
 
     Protected Friend Shared Sub LOG(ByVal Message As String, Optional ByVal Force As Boolean = False)
-        If mLogic IsNot Nothing Then mLogic.LOG(Message, Force)
+        mLogic.LOG(Message, Force)
     End Sub
 
     Protected Friend Shared Sub LOG(ByVal R As String, ByVal Ex As Exception)
-        If mLogic IsNot Nothing Then mLogic.LOG(R, Ex)
+        mLogic.LOG(R, Ex)
     End Sub
 
     Protected Friend Shared Sub LOGW(ByVal Message As String, Optional ByVal Force As Boolean = True)
-        If mLogic IsNot Nothing Then mLogic.LOGW(Message, Force)
+        mLogic.LOGW(Message, Force)
     End Sub
 
     ''' <summary>
     ''' An error line: it reaches the log whatever UseFileLog says.
     ''' </summary>
     Protected Friend Shared Sub X(ByVal Message As String)
-        If mLogic IsNot Nothing Then mLogic.CONF(Message)
+        mLogic.CONF(Message)
     End Sub
 
     Protected Friend Shared Sub ENTER(ByVal Method As String)
-        If mLogic IsNot Nothing Then mLogic.ENTER(Method)
+        mLogic.ENTER(Method)
     End Sub
 
     Protected Friend Shared Sub EXT(ByVal Method As String)
-        If mLogic IsNot Nothing Then mLogic.EXT(Method)
+        mLogic.EXT(Method)
     End Sub
 
     Protected Friend Shared Sub Wait(ByVal ms As Integer)
