@@ -12,8 +12,6 @@ Imports AmbientWars.WarTools
 ''' </summary>
 Friend Module TestGame
 
-    Friend ReadOnly Rand As New Random()
-
     ''' <summary>
     ''' A game folder whose AmbientWars.ini holds the hotkey and every Player. and Thug. key at its
     ''' initializer's value (Include on, debug output off, quick ticks), then the given "Key=Value"
