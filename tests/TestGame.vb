@@ -57,7 +57,7 @@ Friend Module TestGame
         Do Until Condition() OrElse DateTime.Now > Until
             Threading.Thread.Sleep(50)
         Loop
-        Assert.True(Condition(), "Timed out waiting for: " & What)
+        Assert.True(Condition(), "Timed out waiting for: " & What & "; last shown: " & String.Join(" | ", ShownLines().Reverse.Take(5)))
     End Sub
 
     ''' <summary>A private field or property of the code under test.</summary>
