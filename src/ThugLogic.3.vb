@@ -362,7 +362,7 @@ Partial Public Class ThugLogic
                     End If
                     If Me.PS.UseCarCrews Then
                         If BUG Then LOG(S & "Performing Car Crew meta collection.", False)
-                        Me.Meta.CarCrews.Objects.ReleaseDistant(Me.PS.MaxStreetThugRetentionDistance)
+                        Me.Meta.CarCrews.Objects.ReleaseDistant(Me.PS.MaxCarCrewRetentionDistance)
                         Me.Meta.CarCrews.Objects.ReleaseDeads()
                         Me.Meta.CarCrews.ReleaseDeadCrews()
                     End If

@@ -126,19 +126,23 @@ Public Class JobTests
 
     <Fact>
     Public Sub Job06_UpkeepReleasesTheDeadAndDeletesWhatIsLeftBehind()
-        Using S As New Session("Thug.UseExtraMayhem=False", "Thug.MaxStreetThugCanExist=2", "Thug.MaxCarCrews=1")
+        Using S As New Session("Thug.UseExtraMayhem=False", "Thug.MaxStreetThugCanExist=2", "Thug.MaxCarCrews=1", "Thug.MaxStreetThugRetentionDistance=100", "Thug.MaxCarCrewRetentionDistance=150")
             WarWithTwoThugsAndACrew(S)
             Dim Dead As Ped = S.Thug.Meta.StreetThugs.Objects.mPeds(0)
             Dim Alive As Ped = S.Thug.Meta.StreetThugs.Objects.mPeds(1)
             Dim Crew As CarCrew = S.Thug.Meta.CarCrews.mCrews(0)
+            Dim CrewCar As Vehicle = Crew.Car
             Dim CrewBlips As Blip() = Crew.Blips.ToArray
+            CrewCar.Position = New Vector3(125, 0, 0)
             Dead.Die()
             Eventually(Function() CType(Dead.Metadata.Blip, Blip).Color = BlipColor.LightBlue AndAlso Not S.Thug.Meta.StreetThugs.Objects.mPeds.Contains(Dead), "the dead thug released")
+            SyncLock ThugLogic.MetaSync : End SyncLock
+            Assert.True(CrewCar.Exists, "a crew 125 units away is kept within the crew distance")
             S.Player.Position = New Vector3(1000, 0, 0)
             For I As Integer = 1 To 3
                 AddCar(50 + 10 * I)
             Next
-            Eventually(Function() Not Alive.Exists AndAlso Not CType(Alive.Metadata.Blip, Blip).Exists AndAlso Not Crew.Leader.Exists AndAlso CrewBlips.All(Function(B) Not B.Exists), "the thug and the crew left behind deleted")
+            Eventually(Function() Not Alive.Exists AndAlso Not CType(Alive.Metadata.Blip, Blip).Exists AndAlso Not Crew.Leader.Exists AndAlso Not CrewCar.Exists AndAlso CrewBlips.All(Function(B) Not B.Exists), "the thug and the crew left behind deleted")
             Eventually(Function() S.Thug.Meta.CarCrews.TotalCrews = 1 AndAlso S.Thug.Meta.CarCrews.mCrews(0) IsNot Crew, "a new crew near the player", 20)
         End Using
     End Sub
