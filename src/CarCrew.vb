@@ -985,6 +985,11 @@ Partial Friend Class CarCrew
                 If .HasCar Then
                     If ReleaseCarBackToGame Then
                         If BUG Then LOG(calleR & "Releasing the Car back to the game.")
+                        If PS.CreateBlip Then
+                            Dim b As GTA.Blip = Me.Logic.Meta.CarCrews.Objects.GetBlip(.Car)
+                            If Exists(b) Then b.Delete()
+                            b = Nothing
+                        End If
                         ' When IsRequiredForMission is True the car is left untouched, so it keeps
                         ' whatever mission status it has.
                         If IsRequiredForMission Then

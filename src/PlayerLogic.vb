@@ -136,28 +136,31 @@ Public Class PlayerLogic
         If My.Computer.FileSystem.FileExists(SwFile) Then
           Dim FileStrm As New FileStream(SwFile, FileMode.Open, FileAccess.Read, FileShare.Read)
           Dim SW As New StreamReader(FileStrm)
-          Do Until SW.EndOfStream
-            Dim LS As String = SW.ReadLine.Trim
-            If LS.StartsWith("AmbientWarsHotKey") Then
-              ' A line with no "=" or a non-numeric value throws here. The outer Catch then
-              ' reports it, and no keys at all are bound.
-              Dim LSVar() As String = Split(LS, "=")
-              If LSVar(1).Contains(vbTab) Then LSVar(1) = LSVar(1).Split(vbTab)(0)
-              LSVar(1) = LSVar(1).Trim
-              HotKey = CType(Integer.Parse(LSVar(1).Trim), System.Windows.Forms.Keys)
-              FoundHotKey = True
-              Exit Do
-            Else
-              LS = ""
+          Try
+            Do Until SW.EndOfStream
+              Dim LS As String = SW.ReadLine.Trim
+              If LS.StartsWith("AmbientWarsHotKey") Then
+                ' A line with no "=" or a non-numeric value throws here. The outer Catch then
+                ' reports it, and no keys at all are bound.
+                Dim LSVar() As String = Split(LS, "=")
+                If LSVar(1).Contains(vbTab) Then LSVar(1) = LSVar(1).Split(vbTab)(0)
+                LSVar(1) = LSVar(1).Trim
+                HotKey = CType(Integer.Parse(LSVar(1).Trim), System.Windows.Forms.Keys)
+                FoundHotKey = True
+                Exit Do
+              Else
+                LS = ""
+              End If
+            Loop
+          Finally
+            SW.Dispose()
+            SW = Nothing
+            If FileStrm.CanRead Then
+              FileStrm.Close()
+              FileStrm.Dispose()
             End If
-          Loop
-          SW.Dispose()
-          SW = Nothing
-          If FileStrm.CanRead Then
-            FileStrm.Close()
-            FileStrm.Dispose()
-          End If
-          FileStrm = Nothing
+            FileStrm = Nothing
+          End Try
         Else
           Throw New System.Exception("Didn't find required file: " & SwFile)
         End If
@@ -517,7 +520,7 @@ Public Class PlayerLogic
       If Not My.Computer.FileSystem.FileExists(File) Then
         Throw New System.ApplicationException("Check files. Can't find the spawnable car file: " & File)
       End If
-      FileStrm = New FileStream(File, FileMode.Open)
+      FileStrm = New FileStream(File, FileMode.Open, FileAccess.Read, FileShare.Read)
       Dim SWE As New StreamReader(FileStrm)
       Dim NextLine As String = ""
       Do While Not SWE.EndOfStream
@@ -915,6 +918,7 @@ Waiting:
       Ready = True
     Catch ex As System.Exception
       Ready = False
+      LOG(Method, ex)
     Finally
     End Try
   End Sub

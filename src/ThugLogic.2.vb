@@ -468,7 +468,7 @@ Partial Public Class ThugLogic
 
             ' FileMode.Open throws when the file is missing; the outer Catch logs it and the list
             ' stays empty.
-            Dim fs As New FileStream(Game.InstallFolder + "\scripts\" + PS.AmbientWarsCrewCarExclusionFile, FileMode.Open)
+            Dim fs As New FileStream(Game.InstallFolder + "\scripts\" + PS.AmbientWarsCrewCarExclusionFile, FileMode.Open, FileAccess.Read, FileShare.Read)
             Dim sr As New StreamReader(fs)
             Dim x As String = ""
 
@@ -525,7 +525,7 @@ Partial Public Class ThugLogic
 
             If BUG Then LOG(z + "Loading " & PS.AmbientWarsModelListFile, False)
 
-            Dim fs As New FileStream(Game.InstallFolder + "\scripts\" + PS.AmbientWarsModelListFile, FileMode.Open)
+            Dim fs As New FileStream(Game.InstallFolder + "\scripts\" + PS.AmbientWarsModelListFile, FileMode.Open, FileAccess.Read, FileShare.Read)
             Dim sr As New StreamReader(fs)
             Dim x As String = ""
 

@@ -30,40 +30,40 @@ Partial Public Class ThugLogic
                 Case 0.0F To 22.0F
                     XAdd = 0.0F
                     YAdd = YAdd + Secondary
-                Case 23.0F To 45.0F
+                Case 22.0F To 45.0F
                     XAdd = XAdd - Secondary
                     YAdd = YAdd + Secondary
-                Case 46.0F To 66.0F
+                Case 45.0F To 66.0F
                     XAdd = XAdd - Secondary
                     YAdd = YAdd + Secondary
-                Case 67.0F To 112.0F
+                Case 66.0F To 112.0F
                     XAdd = XAdd - Secondary
                     YAdd = 0.0F
-                Case 113.0F To 135.0F
+                Case 112.0F To 135.0F
                     XAdd = XAdd - Secondary
                     YAdd = YAdd - Secondary
-                Case 136.0F To 156.0F
+                Case 135.0F To 156.0F
                     XAdd = XAdd - Secondary
                     YAdd = YAdd - Secondary
-                Case 157.0F To 202.0F
+                Case 156.0F To 202.0F
                     XAdd = 0.0F
                     YAdd = YAdd - Secondary
-                Case 203.0F To 235.0F
+                Case 202.0F To 235.0F
                     XAdd = XAdd + Secondary
                     YAdd = YAdd - Secondary
-                Case 236.0F To 256.0F
+                Case 235.0F To 256.0F
                     XAdd = XAdd + Secondary
                     YAdd = YAdd - Secondary
-                Case 257.0F To 292.0F
+                Case 256.0F To 292.0F
                     XAdd = XAdd + Secondary
                     YAdd = 0.0F
-                Case 293.0F To 315.0F
+                Case 292.0F To 315.0F
                     XAdd = XAdd + Secondary
                     YAdd = YAdd + Secondary
-                Case 316.0F To 336.0F
+                Case 315.0F To 336.0F
                     XAdd = XAdd + Secondary
                     YAdd = YAdd + Secondary
-                Case 337.0F To 360.0F
+                Case 336.0F To 360.0F
                     XAdd = 0.0F
                     YAdd = YAdd + Secondary
             End Select
@@ -111,40 +111,40 @@ Partial Public Class ThugLogic
                 Case 0.0F To 22.0F
                     XAdd = 0.0F
                     YAdd = YAdd + Secondary
-                Case 23.0F To 45.0F
+                Case 22.0F To 45.0F
                     XAdd = XAdd - Secondary
                     YAdd = YAdd + Secondary
-                Case 46.0F To 66.0F
+                Case 45.0F To 66.0F
                     XAdd = XAdd - Secondary
                     YAdd = YAdd + Secondary
-                Case 67.0F To 112.0F
+                Case 66.0F To 112.0F
                     XAdd = XAdd - Secondary
                     YAdd = 0.0F
-                Case 113.0F To 135.0F
+                Case 112.0F To 135.0F
                     XAdd = XAdd - Secondary
                     YAdd = YAdd - Secondary
-                Case 136.0F To 156.0F
+                Case 135.0F To 156.0F
                     XAdd = XAdd - Secondary
                     YAdd = YAdd - Secondary
-                Case 157.0F To 202.0F
+                Case 156.0F To 202.0F
                     XAdd = 0.0F
                     YAdd = YAdd - Secondary
-                Case 203.0F To 235.0F
+                Case 202.0F To 235.0F
                     XAdd = XAdd + Secondary
                     YAdd = YAdd - Secondary
-                Case 236.0F To 256.0F
+                Case 235.0F To 256.0F
                     XAdd = XAdd + Secondary
                     YAdd = YAdd - Secondary
-                Case 257.0F To 292.0F
+                Case 256.0F To 292.0F
                     XAdd = XAdd + Secondary
                     YAdd = 0.0F
-                Case 293.0F To 315.0F
+                Case 292.0F To 315.0F
                     XAdd = XAdd + Secondary
                     YAdd = YAdd + Secondary
-                Case 316.0F To 336.0F
+                Case 315.0F To 336.0F
                     XAdd = XAdd + Secondary
                     YAdd = YAdd + Secondary
-                Case 337.0F To 360.0F
+                Case 336.0F To 360.0F
                     XAdd = 0.0F
                     YAdd = YAdd + Secondary
             End Select
@@ -174,40 +174,40 @@ Partial Public Class ThugLogic
                 Case 0.0F To 22.0F
                     XAdd = 0.0F
                     YAdd = YAdd - Secondary
-                Case 23.0F To 45.0F
+                Case 22.0F To 45.0F
                     XAdd = XAdd + Secondary
                     YAdd = YAdd - Secondary
-                Case 46.0F To 66.0F
+                Case 45.0F To 66.0F
                     XAdd = XAdd + Secondary
                     YAdd = YAdd - Secondary
-                Case 67.0F To 112.0F
+                Case 66.0F To 112.0F
                     XAdd = XAdd + Secondary
                     YAdd = 0.0F
-                Case 113.0F To 135.0F
+                Case 112.0F To 135.0F
                     XAdd = XAdd + Secondary
                     YAdd = YAdd + Secondary
-                Case 136.0F To 156.0F
+                Case 135.0F To 156.0F
                     XAdd = XAdd + Secondary
                     YAdd = YAdd + Secondary
-                Case 157.0F To 202.0F
+                Case 156.0F To 202.0F
                     XAdd = 0.0F
                     YAdd = YAdd + Secondary
-                Case 203.0F To 235.0F
+                Case 202.0F To 235.0F
                     XAdd = XAdd - Secondary
                     YAdd = YAdd + Secondary
-                Case 236.0F To 256.0F
+                Case 235.0F To 256.0F
                     XAdd = XAdd - Secondary
                     YAdd = YAdd + Secondary
-                Case 257.0F To 292.0F
+                Case 256.0F To 292.0F
                     XAdd = XAdd - Secondary
                     YAdd = 0.0F
-                Case 293.0F To 315.0F
+                Case 292.0F To 315.0F
                     XAdd = XAdd - Secondary
                     YAdd = YAdd - Secondary
-                Case 316.0F To 336.0F
+                Case 315.0F To 336.0F
                     XAdd = XAdd - Secondary
                     YAdd = YAdd - Secondary
-                Case 337.0F To 360.0F
+                Case 336.0F To 360.0F
                     XAdd = 0.0F
                     YAdd = YAdd - Secondary
             End Select

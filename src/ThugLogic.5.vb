@@ -436,48 +436,49 @@ Partial Public Class ThugLogic
             If PS.UseFileLog Then CON(SS & LastAction)
             Offset += MayhemOffset
 
-            ' Each band is a closed integer range. A fractional heading such as 22.5 falls between
-            ' bands and lands in Case Else, as does any heading outside 0 to 360.
+            ' Each band starts where the one before it ends and the first match wins, so a
+            ' fractional heading such as 22.5 lands in 22 To 45. Only a heading outside 0 to 360
+            ' lands in Case Else.
             Select Case Heading
                 Case 0 To 22
                     EastWest = 0 + 0
                     NorthSouth = 0 + Offset
-                Case 23 To 45
+                Case 22 To 45
                     EastWest = 0 - Offset
                     NorthSouth = 0 + Offset
-                Case 46 To 66
+                Case 45 To 66
                     EastWest = 0 - Offset
                     NorthSouth = 0 + Offset
                 ' Headings around 90 shift X negative. Headings around 270 shift X positive,
                 ' around 0 or 360 shift Y positive, and around 180 shift Y negative.
-                Case 67 To 112
+                Case 66 To 112
                     EastWest = 0 - Offset
                     NorthSouth = 0 + 0
-                Case 113 To 135
+                Case 112 To 135
                     EastWest = 0 - Offset
                     NorthSouth = 0 - Offset
-                Case 136 To 156
+                Case 135 To 156
                     EastWest = 0 - Offset
                     NorthSouth = 0 - Offset
-                Case 157 To 202
+                Case 156 To 202
                     EastWest = 0 + 0
                     NorthSouth = 0 - Offset
-                Case 203 To 235
+                Case 202 To 235
                     EastWest = 0 + Offset
                     NorthSouth = 0 - Offset
-                Case 236 To 256
+                Case 235 To 256
                     EastWest = 0 + Offset
                     NorthSouth = 0 - Offset
-                Case 257 To 292
+                Case 256 To 292
                     EastWest = 0 + Offset
                     NorthSouth = 0 + 0
-                Case 293 To 315
+                Case 292 To 315
                     EastWest = 0 + Offset
                     NorthSouth = 0 + Offset
-                Case 316 To 336
+                Case 315 To 336
                     EastWest = 0 + Offset
                     NorthSouth = 0 + Offset
-                Case 337 To 360
+                Case 336 To 360
                     EastWest = 0 + 0
                     NorthSouth = 0 + Offset
                 Case Else

@@ -251,9 +251,9 @@ Partial Public Class ThugLogic
                     Else
                         If BUG Then LOG(thisSub + "Passenger in RightRear !Exists. Skipping", True)
                     End If
-                Else
-                    ' Any other count, including 0 or more than 3, returns Nothing, and a driver
-                    ' already collected is dropped as well.
+                ElseIf S <> 0 Then
+                    ' Any other count but 0, such as more than 3, returns Nothing, and a driver
+                    ' already collected is dropped as well. With 0 the driver, if collected, is all.
                     If BUG Then LOG(thisSub + "Seats appears bad number. Bail", True)
                     Return Nothing
 
@@ -391,9 +391,9 @@ Partial Public Class ThugLogic
                 If Exists(Car) AndAlso Exists(d) Then
                     If BUG Then LOG(thisSub + "Car has a Driver. Checking status.", True)
 
-                    ' The driver is checked only for mission status; the passengers below are also
-                    ' checked for being the player.
-                    If d.isRequiredForMission Then
+                    ' The driver is checked for mission status and for being the player, as the
+                    ' passengers are below.
+                    If d.isRequiredForMission OrElse IsPlayer(d) Then
                         If BUG Then LOG(thisSub + "Driver is isRequiredForMission. Bail", True)
                         Return False
                     End If
@@ -675,7 +675,7 @@ Partial Public Class ThugLogic
                     p = Nothing
                 Next
 
-                If Rand.Next(1, 2) = 1 Then
+                If Rand.Next(1, 3) = 1 Then
                     Car.EngineHealth = 0
                 Else
                     Car.EngineHealth = -Rand.Next(1, 5)

@@ -444,7 +444,7 @@ Partial Public Class ThugLogic
                         OpenRandomDoors(MayhemCar)
 
                         ' Engine health becomes 0 or a value from -1 to -7, depending on the roll.
-                        If Rand.Next(1, 2) = 1 Then MayhemCar.EngineHealth = 0 Else MayhemCar.EngineHealth = 0 - Rand.Next(1, 8)
+                        If Rand.Next(1, 3) = 1 Then MayhemCar.EngineHealth = 0 Else MayhemCar.EngineHealth = 0 - Rand.Next(1, 8)
                         If Rand.Next(1, 2) = 1 Then
                             MayhemPed = MayhemCar.GetPedOnSeat(VehicleSeat.Driver)
                             If Exists(MayhemPed) Then
@@ -502,7 +502,7 @@ Partial Public Class ThugLogic
 
                         ' The tank is damaged after the random failures above, so this value is
                         ' the one that stays.
-                        If Rand.Next(1, 2) = 1 Then MayhemCar.PetrolTankHealth = 0 Else MayhemCar.PetrolTankHealth = 0 - Rand.Next(1, 8)
+                        If Rand.Next(1, 3) = 1 Then MayhemCar.PetrolTankHealth = 0 Else MayhemCar.PetrolTankHealth = 0 - Rand.Next(1, 8)
                         PedsFailed = False
                         CarsFailed = False
                         Flag = True
@@ -611,7 +611,7 @@ Partial Public Class ThugLogic
                         ' further 1 to 2 on X and Y. Z is kept, so the blast stays at the ground
                         ' height returned by GetPositionAround.
                         Dim Pos As Vector3 = GetSlightVarianceFromPosition(World.GetPositionAround(MayhemCar.Position, 5), True)
-                        If Rand.Next(1, 2) = 1 Then
+                        If Rand.Next(1, 3) = 1 Then
                             ' The vertical force comes from Rand.Next, so MayhemMaxVerticalForce
                             ' itself is never used, and a minimum above the maximum throws.
                             World.AddExplosion(Pos, ExplosionType.Rocket, Rand.Next(PS.MayhemMinVerticalForce, PS.MayhemMaxVerticalForce), True, False, 1.2)

@@ -20,13 +20,13 @@ Partial Public Class ThugLogic
                 End If
 
                 ' Engine health is set either to a low positive value or to a small negative one.
-                If Rand.Next(1, 2) = 1 Then
+                If Rand.Next(1, 3) = 1 Then
                     Car.EngineHealth = Rand.Next(1, 25)
                 Else
                     Car.EngineHealth = -Rand.Next(1, 8)
                 End If
 
-                If Rand.Next(1, 2) = 1 Then
+                If Rand.Next(1, 3) = 1 Then
                     Car.PetrolTankHealth = Rand.Next(1, 25)
                 Else
                     Car.PetrolTankHealth = -Rand.Next(1, 8)

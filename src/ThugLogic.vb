@@ -143,7 +143,7 @@ Partial Public Class ThugLogic
         Else
             If Message.Contains("[E]") Then
                 '' Yes, I caught an exception inside of LOG()
-                Message = Message.Replace("[E]", "[ EXCEPTION ] ") & Message
+                Message = Message.Replace("[E]", "[ EXCEPTION ] ")
             End If
             CON("ThugLogic." & Message, Force)
 

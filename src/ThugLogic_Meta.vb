@@ -147,11 +147,12 @@ Partial Public Class ThugLogic
 
         Public Function GetCarModelPointer(ByVal Car As GTA.Vehicle) As GTA.Native.Pointer
             Static funcName As String = "ModelInfo.GetCarModelPointer()   "
+            Dim resultPointer As GTA.Native.Pointer = Nothing
             Try
                 ENTER(funcName)
                 If Parent.Exists(Car) Then
                     ' Typed as Model so GET_CAR_MODEL can write the car's model into it.
-                    Dim resultPointer As New GTA.Native.Pointer(GetType(GTA.Model))
+                    resultPointer = New GTA.Native.Pointer(GetType(GTA.Model))
                     If BUG Then LOG(funcName & "Calling native GET_CAR_MODEL")
                     GTA.Native.Function.Call("GET_CAR_MODEL", Car, resultPointer)
                     If Parent.Exists(resultPointer) Then
@@ -160,6 +161,7 @@ Partial Public Class ThugLogic
                         Return resultPointer
                     End If
                     If BUG Then LOG(funcName & "Didn't get a valid model pointer.")
+                    resultPointer.Dispose()
                 Else
                     If BUG Then LOG(funcName & "Car is null / invalid.")
                 End If
@@ -167,6 +169,7 @@ Partial Public Class ThugLogic
 
             Catch ex As Exception
                 X(funcName & ex.Message)
+                If resultPointer IsNot Nothing Then resultPointer.Dispose()
                 Return Nothing
             Finally
                 EXT(funcName)
@@ -196,13 +199,12 @@ Partial Public Class ThugLogic
                 Else
                     If BUG Then LOG(funcName & "Didn't get a valid model pointer.")
                 End If
-                ' Failure paths return non-empty text, never an empty string, so an empty check
-                ' does not catch them.
-                Return "Failed to get a valid car model name"
+                ' Failure paths return an empty string, which the caller's empty check catches.
+                Return ""
 
             Catch ex As Exception
                 X(funcName & ex.Message)
-                Return "Native GET_CAR_MODEL or GET_DISPLAY_NAME_FROM_VEHICLE_MODEL has failed."""
+                Return ""
             Finally
                 EXT(funcName)
             End Try

@@ -54,32 +54,35 @@ Public Class TogSync
             ' The path is fixed relative to the game install folder.
             mySettingsFile = Path.Combine(Game.InstallFolder, "scripts\AmbientWars.ini")
             SyncLock (ScriptLocking.ConfigFileSync)
-                ' A missing file or a missing key line throws into the empty handler below. Then
-                ' no hotkey is bound at all, and the F9 default is not bound either.
+                ' A missing file or a missing key line throws into the handler below, which shows
+                ' the error. Then no hotkey is bound at all, and the F9 default is not bound either.
                 If My.Computer.FileSystem.FileExists(mySettingsFile) Then
                     mySettingsFileStream = New FileStream(mySettingsFile, FileMode.Open, FileAccess.Read, FileShare.Read)
                     mySettingsFileStreamReader = New StreamReader(mySettingsFileStream)
-                    While Not mySettingsFileStreamReader.EndOfStream
-                        mStringReadLine = mySettingsFileStreamReader.ReadLine.Trim
-                        ' The first matching line wins; later ones are ignored.
-                        If mStringReadLine.StartsWith("AmbientWarsHotKey") Then
-                            ' Takes the text after the first "=" and drops anything after a tab.
-                            ' For example, "AmbientWarsHotKey = 120<tab>note" gives 120, which is
-                            ' cast to Keys. A key name instead of a number fails to parse.
-                            mStringArray = Split(mStringReadLine, "=")
-                            If mStringArray(1).Contains(vbTab) Then
-                                mStringArray(1) = mStringArray(1).Split(vbTab)(0)
+                    Try
+                        While Not mySettingsFileStreamReader.EndOfStream
+                            mStringReadLine = mySettingsFileStreamReader.ReadLine.Trim
+                            ' The first matching line wins; later ones are ignored.
+                            If mStringReadLine.StartsWith("AmbientWarsHotKey") Then
+                                ' Takes the text after the first "=" and drops anything after a tab.
+                                ' For example, "AmbientWarsHotKey = 120<tab>note" gives 120, which is
+                                ' cast to Keys. A key name instead of a number fails to parse.
+                                mStringArray = Split(mStringReadLine, "=")
+                                If mStringArray(1).Contains(vbTab) Then
+                                    mStringArray(1) = mStringArray(1).Split(vbTab)(0)
+                                End If
+                                mStringArray(1) = mStringArray(1).Trim
+                                HotKey = CType(Integer.Parse(mStringArray(1).Trim), Keys)
+                                mFound = True
+                                Exit While 'without looking for more
                             End If
-                            mStringArray(1) = mStringArray(1).Trim
-                            HotKey = CType(Integer.Parse(mStringArray(1).Trim), Keys)
-                            mFound = True
-                            Exit While 'without looking for more
-                        End If
-                        mStringReadLine = ""
-                    End While
-                    mySettingsFileStreamReader.Dispose() : mySettingsFileStreamReader = Nothing
-                    If mySettingsFileStream.CanRead Then mySettingsFileStream.Close() : mySettingsFileStream.Dispose()
-                    mySettingsFileStream = Nothing
+                            mStringReadLine = ""
+                        End While
+                    Finally
+                        mySettingsFileStreamReader.Dispose() : mySettingsFileStreamReader = Nothing
+                        If mySettingsFileStream.CanRead Then mySettingsFileStream.Close() : mySettingsFileStream.Dispose()
+                        mySettingsFileStream = Nothing
+                    End Try
                 Else
                     Throw New Exception("Didn't find required file: " & mySettingsFile)
                 End If
@@ -93,6 +96,7 @@ Public Class TogSync
             End If
 
         Catch ex As Exception
+            Print("[E] - " & funcName & ex.Message, True)
         End Try
     End Sub
 

@@ -34,8 +34,10 @@ Public Class WarTools
 
         ''' <summary>
         ''' Points this object at the settings file, checks that the folder and the file exist, and
-        ''' copies each recognised key onto its field. Throws on a missing folder or file, on an
-        ''' unknown settings type, or on a value that fails to parse.
+        ''' copies each recognised key onto its field. Returns True once the fields are filled, False
+        ''' when the file holds no line of the prefix. Throws on a missing folder or file, on an
+        ''' unknown settings type, on a line the loader cannot read, or on a value that fails to
+        ''' parse.
         ''' </summary>
         Public Function Init(ByVal GameFolder As String, ByVal AmbientWarsFile As String) As Boolean
             Try
@@ -76,193 +78,193 @@ Public Class WarTools
 
                 'DO Each Type of Settings
                 If TypeOf Me Is PlayerSettings Then
-                    ' An empty collection means no line carried the prefix, or reading failed at
-                    ' the first matching line. Init then returns False and leaves every field at
-                    ' its initializer value, except ShowDebug, which was cleared above.
+                    ' An empty collection means no line carried the prefix. Init then returns
+                    ' False and leaves every field at its initializer value, except ShowDebug,
+                    ' which was cleared above.
                     If Settings.Count <= 0 Then Exit Function  'invalid Settings File processed
 
                     Dim PS As PlayerSettings = DirectCast(Me, PlayerSettings)
-                    ' IIf is an ordinary function, so the Parse call and the fallback value are
-                    ' both evaluated before one is picked. The parse therefore runs for every key
-                    ' listed below, whether or not the file supplied it. A value that is not a
-                    ' valid Boolean or Int32, such as "yes" or "1.5", or a number beyond the Int32
-                    ' range, throws, and the exception leaves Init.
-                    PS.ShowDebug = IIf(Settings("ShowDebug") IsNot Nothing, System.Boolean.Parse(Settings("ShowDebug")), False)
-                    PS.UseFileLog = IIf(Settings("UseFileLog") IsNot Nothing, System.Boolean.Parse(Settings("UseFileLog")), False)
-                    PS.Include = IIf(Settings("Include") IsNot Nothing, System.Boolean.Parse(Settings("Include")), False)
-                    PS.TickRate = IIf(Settings("TickRate") IsNot Nothing, System.Int32.Parse(Settings("TickRate")), 5000)
-                    PS.WillFlyThroughWindscreen = IIf(Settings("WillFlyThroughWindscreen") IsNot Nothing, System.Boolean.Parse(Settings("WillFlyThroughWindscreen")), True)
-                    PS.Armor = IIf(Settings("Armor") IsNot Nothing, System.Int32.Parse(Settings("Armor")), 100)
-                    PS.Health = IIf(Settings("Health") IsNot Nothing, System.Int32.Parse(Settings("Health")), 100)
-                    PS.ClearWantedLevelOnTick = IIf(Settings("ClearWantedLevelOnTick") IsNot Nothing, System.Boolean.Parse(Settings("ClearWantedLevelOnTick")), False)
-                    PS.RefreshArmorOnTick = IIf(Settings("RefreshArmorOnTick") IsNot Nothing, System.Boolean.Parse(Settings("RefreshArmorOnTick")), False)
-                    PS.RefreshHealthOnTick = IIf(Settings("RefreshHealthOnTick") IsNot Nothing, System.Boolean.Parse(Settings("RefreshHealthOnTick")), False)
-                    PS.CanBeDraggedOutOfVehicle = IIf(Settings("CanBeDraggedOutOfVehicle") IsNot Nothing, System.Boolean.Parse(Settings("CanBeDraggedOutOfVehicle")), True)
-                    PS.CanBeKnockedOffBike = IIf(Settings("CanBeKnockedOffBike") IsNot Nothing, System.Boolean.Parse(Settings("CanBeKnockedOffBike")), True)
-                    PS.AutoRepairVehicle = IIf(Settings("AutoRepairVehicle") IsNot Nothing, System.Boolean.Parse(Settings("AutoRepairVehicle")), False)
-                    PS.AutoRepairThreshold = IIf(Settings("AutoRepairThreshold") IsNot Nothing, System.Int32.Parse(Settings("AutoRepairThreshold")), 65)
-                    PS.AutoRepairForceIfBurningMotor = IIf(Settings("AutoRepairForceIfBurningMotor") IsNot Nothing, System.Boolean.Parse(Settings("AutoRepairForceIfBurningMotor")), False)
-                    PS.AutoRepairForceIfBurningTank = IIf(Settings("AutoRepairForceIfBurningTank") IsNot Nothing, System.Boolean.Parse(Settings("AutoRepairForceIfBurningTank")), False)
-                    PS.RefreshArmorAmount = IIf(Settings("RefreshArmorAmount") IsNot Nothing, System.Int32.Parse(Settings("RefreshArmorAmount")), 15)
-                    PS.RefreshHealthAmount = IIf(Settings("RefreshHealthAmount") IsNot Nothing, System.Int32.Parse(Settings("RefreshHealthAmount")), 15)
-                    PS.ThrottleCode = IIf(Settings("ThrottleCode") IsNot Nothing, System.Int32.Parse(Settings("ThrottleCode")), 50)
-                    PS.MaxWantedLevel = IIf(Settings("MaxWantedLevel") IsNot Nothing, System.Int32.Parse(Settings("MaxWantedLevel")), 6)
-                    PS.RefreshAmmoOnTick = IIf(Settings("RefreshAmmoOnTick") IsNot Nothing, System.Boolean.Parse(Settings("RefreshAmmoOnTick")), True)
-                    PS.RefreshAmmoAmount = IIf(Settings("RefreshAmmoAmount") IsNot Nothing, System.Int32.Parse(Settings("RefreshAmmoAmount")), 10)
-                    PS.RefreshAmmoInClipAmount = IIf(Settings("RefreshAmmoInClipAmount") IsNot Nothing, System.Int32.Parse(Settings("RefreshAmmoInClipAmount")), 0)
-                    PS.HighSpeedRefresh = IIf(Settings("HighSpeedRefresh") IsNot Nothing, System.Boolean.Parse(Settings("HighSpeedRefresh")), False)
-                    PS.HighSpeedRefreshRate = IIf(Settings("HighSpeedRefreshRate") IsNot Nothing, System.Int32.Parse(Settings("HighSpeedRefreshRate")), 50)
-                    PS.Invulnerable = IIf(Settings("Invulnerable") IsNot Nothing, System.Boolean.Parse(Settings("Invulnerable")), False)
-                    PS.InvulnerableFromBullets = IIf(Settings("InvulnerableFromBullets") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableFromBullets")), False)
-                    PS.InvulnerableFromFire = IIf(Settings("InvulnerableFromFire") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableFromFire")), False)
-                    PS.InvulnerableFromExplosions = IIf(Settings("InvulnerableFromExplosions") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableFromExplosions")), False)
-                    PS.InvulnerableFromFalling = IIf(Settings("InvulnerableFromFalling") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableFromFalling")), False)
-                    PS.InvulnerableFromMelee = IIf(Settings("InvulnerableFromMelee") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableFromMelee")), False)
-                    PS.InvulnerableCar = IIf(Settings("InvulnerableCar") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableCar")), False)
-                    PS.InvulnerableCarFromBullets = IIf(Settings("InvulnerableCarFromBullets") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableCarFromBullets")), False)
-                    PS.InvulnerableCarFromFire = IIf(Settings("InvulnerableCarFromFire") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableCarFromFire")), False)
-                    PS.InvulnerableCarFromExplosions = IIf(Settings("InvulnerableCarFromExplosions") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableCarFromExplosions")), False)
-                    PS.InvulnerableCarFromCollisions = IIf(Settings("InvulnerableCarFromCollisions") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableCarFromCollisions")), False)
-                    PS.InvulnerableCarFromMelee = IIf(Settings("InvulnerableCarFromMelee") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableCarFromMelee")), False)
-                    PS.SpawnableCarsWarpToDriverSeat = IIf(Settings("SpawnableCarsWarpToDriverSeat") IsNot Nothing, System.Boolean.Parse(Settings("SpawnableCarsWarpToDriverSeat")), True)
-                    PS.SpawnableCarsReplaceLast = IIf(Settings("SpawnableCarsReplaceLast") IsNot Nothing, System.Boolean.Parse(Settings("SpawnableCarsReplaceLast")), True)
-                    PS.SpawnableCarsAutoSortList = IIf(Settings("SpawnableCarsAutoSortList") IsNot Nothing, System.Boolean.Parse(Settings("SpawnableCarsAutoSortList")), True)
+                    ' If evaluates only the arm it picks, so a key the file leaves out takes the
+                    ' fallback value. A value that is not a valid Boolean or Int32, such as "yes"
+                    ' or "1.5", or a number beyond the Int32 range, throws, and the exception
+                    ' leaves Init.
+                    PS.ShowDebug = If(Settings("ShowDebug") IsNot Nothing, System.Boolean.Parse(Settings("ShowDebug")), False)
+                    PS.UseFileLog = If(Settings("UseFileLog") IsNot Nothing, System.Boolean.Parse(Settings("UseFileLog")), False)
+                    PS.Include = If(Settings("Include") IsNot Nothing, System.Boolean.Parse(Settings("Include")), False)
+                    PS.TickRate = If(Settings("TickRate") IsNot Nothing, System.Int32.Parse(Settings("TickRate")), 5000)
+                    PS.WillFlyThroughWindscreen = If(Settings("WillFlyThroughWindscreen") IsNot Nothing, System.Boolean.Parse(Settings("WillFlyThroughWindscreen")), True)
+                    PS.Armor = If(Settings("Armor") IsNot Nothing, System.Int32.Parse(Settings("Armor")), 100)
+                    PS.Health = If(Settings("Health") IsNot Nothing, System.Int32.Parse(Settings("Health")), 100)
+                    PS.ClearWantedLevelOnTick = If(Settings("ClearWantedLevelOnTick") IsNot Nothing, System.Boolean.Parse(Settings("ClearWantedLevelOnTick")), False)
+                    PS.RefreshArmorOnTick = If(Settings("RefreshArmorOnTick") IsNot Nothing, System.Boolean.Parse(Settings("RefreshArmorOnTick")), False)
+                    PS.RefreshHealthOnTick = If(Settings("RefreshHealthOnTick") IsNot Nothing, System.Boolean.Parse(Settings("RefreshHealthOnTick")), False)
+                    PS.CanBeDraggedOutOfVehicle = If(Settings("CanBeDraggedOutOfVehicle") IsNot Nothing, System.Boolean.Parse(Settings("CanBeDraggedOutOfVehicle")), True)
+                    PS.CanBeKnockedOffBike = If(Settings("CanBeKnockedOffBike") IsNot Nothing, System.Boolean.Parse(Settings("CanBeKnockedOffBike")), True)
+                    PS.AutoRepairVehicle = If(Settings("AutoRepairVehicle") IsNot Nothing, System.Boolean.Parse(Settings("AutoRepairVehicle")), False)
+                    PS.AutoRepairThreshold = If(Settings("AutoRepairThreshold") IsNot Nothing, System.Int32.Parse(Settings("AutoRepairThreshold")), 65)
+                    PS.AutoRepairForceIfBurningMotor = If(Settings("AutoRepairForceIfBurningMotor") IsNot Nothing, System.Boolean.Parse(Settings("AutoRepairForceIfBurningMotor")), False)
+                    PS.AutoRepairForceIfBurningTank = If(Settings("AutoRepairForceIfBurningTank") IsNot Nothing, System.Boolean.Parse(Settings("AutoRepairForceIfBurningTank")), False)
+                    PS.RefreshArmorAmount = If(Settings("RefreshArmorAmount") IsNot Nothing, System.Int32.Parse(Settings("RefreshArmorAmount")), 15)
+                    PS.RefreshHealthAmount = If(Settings("RefreshHealthAmount") IsNot Nothing, System.Int32.Parse(Settings("RefreshHealthAmount")), 15)
+                    PS.ThrottleCode = If(Settings("ThrottleCode") IsNot Nothing, System.Int32.Parse(Settings("ThrottleCode")), 50)
+                    PS.MaxWantedLevel = If(Settings("MaxWantedLevel") IsNot Nothing, System.Int32.Parse(Settings("MaxWantedLevel")), 6)
+                    PS.RefreshAmmoOnTick = If(Settings("RefreshAmmoOnTick") IsNot Nothing, System.Boolean.Parse(Settings("RefreshAmmoOnTick")), True)
+                    PS.RefreshAmmoAmount = If(Settings("RefreshAmmoAmount") IsNot Nothing, System.Int32.Parse(Settings("RefreshAmmoAmount")), 10)
+                    PS.RefreshAmmoInClipAmount = If(Settings("RefreshAmmoInClipAmount") IsNot Nothing, System.Int32.Parse(Settings("RefreshAmmoInClipAmount")), 0)
+                    PS.HighSpeedRefresh = If(Settings("HighSpeedRefresh") IsNot Nothing, System.Boolean.Parse(Settings("HighSpeedRefresh")), False)
+                    PS.HighSpeedRefreshRate = If(Settings("HighSpeedRefreshRate") IsNot Nothing, System.Int32.Parse(Settings("HighSpeedRefreshRate")), 50)
+                    PS.Invulnerable = If(Settings("Invulnerable") IsNot Nothing, System.Boolean.Parse(Settings("Invulnerable")), False)
+                    PS.InvulnerableFromBullets = If(Settings("InvulnerableFromBullets") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableFromBullets")), False)
+                    PS.InvulnerableFromFire = If(Settings("InvulnerableFromFire") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableFromFire")), False)
+                    PS.InvulnerableFromExplosions = If(Settings("InvulnerableFromExplosions") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableFromExplosions")), False)
+                    PS.InvulnerableFromFalling = If(Settings("InvulnerableFromFalling") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableFromFalling")), False)
+                    PS.InvulnerableFromMelee = If(Settings("InvulnerableFromMelee") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableFromMelee")), False)
+                    PS.InvulnerableCar = If(Settings("InvulnerableCar") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableCar")), False)
+                    PS.InvulnerableCarFromBullets = If(Settings("InvulnerableCarFromBullets") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableCarFromBullets")), False)
+                    PS.InvulnerableCarFromFire = If(Settings("InvulnerableCarFromFire") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableCarFromFire")), False)
+                    PS.InvulnerableCarFromExplosions = If(Settings("InvulnerableCarFromExplosions") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableCarFromExplosions")), False)
+                    PS.InvulnerableCarFromCollisions = If(Settings("InvulnerableCarFromCollisions") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableCarFromCollisions")), False)
+                    PS.InvulnerableCarFromMelee = If(Settings("InvulnerableCarFromMelee") IsNot Nothing, System.Boolean.Parse(Settings("InvulnerableCarFromMelee")), False)
+                    PS.SpawnableCarsWarpToDriverSeat = If(Settings("SpawnableCarsWarpToDriverSeat") IsNot Nothing, System.Boolean.Parse(Settings("SpawnableCarsWarpToDriverSeat")), True)
+                    PS.SpawnableCarsReplaceLast = If(Settings("SpawnableCarsReplaceLast") IsNot Nothing, System.Boolean.Parse(Settings("SpawnableCarsReplaceLast")), True)
+                    PS.SpawnableCarsAutoSortList = If(Settings("SpawnableCarsAutoSortList") IsNot Nothing, System.Boolean.Parse(Settings("SpawnableCarsAutoSortList")), True)
 
-                ElseIf TypeOf Me Is ThugSettings Then
+                ElseIf TypeOf Me Is ThugSettings AndAlso TypeOf Me IsNot CivSettings Then
                     If Settings.Count <= 0 Then Exit Function  'invalid Settings File processed
 
                     Dim TS As ThugSettings = DirectCast(Me, ThugSettings)
-                    TS.ShowDebug = IIf(Settings("ShowDebug") IsNot Nothing, System.Boolean.Parse(Settings("ShowDebug")), False)
-                    TS.UseFileLog = IIf(Settings("UseFileLog") IsNot Nothing, System.Boolean.Parse(Settings("UseFileLog")), False)
-                    TS.Include = IIf(Settings("Include") IsNot Nothing, System.Boolean.Parse(Settings("Include")), False)
-                    TS.MaxArmorMin = IIf(Settings("MaxArmorMin") IsNot Nothing, System.Int32.Parse(Settings("MaxArmorMin")), 50)
-                    TS.MaxArmorMax = IIf(Settings("MaxArmorMax") IsNot Nothing, System.Int32.Parse(Settings("MaxArmorMax")), 250)
-                    TS.MaxHealthMin = IIf(Settings("MaxHealthMin") IsNot Nothing, System.Int32.Parse(Settings("MaxHealthMin")), 50)
-                    TS.MaxHealthMax = IIf(Settings("MaxHealthMax") IsNot Nothing, System.Int32.Parse(Settings("MaxHealthMax")), 250)
-                    TS.AmmoMin = IIf(Settings("AmmoMin") IsNot Nothing, System.Int32.Parse(Settings("AmmoMin")), 100)
-                    TS.AmmoMax = IIf(Settings("AmmoMax") IsNot Nothing, System.Int32.Parse(Settings("AmmoMax")), 500)
-                    TS.MoneyMin = IIf(Settings("MoneyMin") IsNot Nothing, System.Int32.Parse(Settings("MoneyMin")), 5)
-                    TS.MoneyMax = IIf(Settings("MoneyMax") IsNot Nothing, System.Int32.Parse(Settings("MoneyMax")), 200)
-                    TS.CreateBlip = IIf(Settings("CreateBlip") IsNot Nothing, System.Boolean.Parse(Settings("CreateBlip")), False)
-                    TS.AttackPoliceOnSight = IIf(Settings("AttackPoliceOnSight") IsNot Nothing, System.Boolean.Parse(Settings("AttackPoliceOnSight")), False)
-                    TS.SenseRange = IIf(Settings("SenseRange") IsNot Nothing, System.Int32.Parse(Settings("SenseRange")), -1)
-                    TS.WillDoDrivebys = IIf(Settings("WillDoDrivebys") IsNot Nothing, System.Boolean.Parse(Settings("WillDoDrivebys")), False)
-                    TS.AccuracyMin = IIf(Settings("AccuracyMin") IsNot Nothing, System.Int32.Parse(Settings("AccuracyMin")), 50)
-                    TS.AccuracyMax = IIf(Settings("AccuracyMax") IsNot Nothing, System.Int32.Parse(Settings("AccuracyMax")), 85)
-                    TS.WantedByPoliceMaxChance = IIf(Settings("WantedByPoliceMaxChance") IsNot Nothing, System.Int32.Parse(Settings("WantedByPoliceMaxChance")), 10)
-                    TS.AlsoAttacksPlayerMaxChance = IIf(Settings("AlsoAttacksPlayerMaxChance") IsNot Nothing, System.Int32.Parse(Settings("AlsoAttacksPlayerMaxChance")), 10)
-                    TS.MaxPollRadius = IIf(Settings("MaxPollRadius") IsNot Nothing, System.Int32.Parse(Settings("MaxPollRadius")), 200)
-                    TS.MaxCarCrewRetentionDistance = IIf(Settings("MaxCarCrewRetentionDistance") IsNot Nothing, System.Int32.Parse(Settings("MaxCarCrewRetentionDistance")), 150)
-                    TS.MaxChanceStreetThugCreated = IIf(Settings("MaxChanceStreetThugCreated") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceStreetThugCreated")), 3)
-                    TS.MinDistancePopInVehicle = IIf(Settings("MinDistancePopInVehicle") IsNot Nothing, System.Int32.Parse(Settings("MinDistancePopInVehicle")), 40)
-                    TS.MaxChanceVehicleGetsTrashed = IIf(Settings("MaxChanceVehicleGetsTrashed") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceVehicleGetsTrashed")), 25)
-                    TS.MaxChanceDriverHeartattack = IIf(Settings("MaxChanceDriverHeartattack") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceDriverHeartattack")), 5)
-                    TS.MaxChanceOccupantCombusts = IIf(Settings("MaxChanceOccupantCombusts") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceOccupantCombusts")), 15)
-                    TS.MaxChanceDriverHeartBurn = IIf(Settings("MaxChanceDriverHeartBurn") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceDriverHeartBurn")), 4)
-                    TS.PedDensityNormal = IIf(Settings("PedDensityNormal") IsNot Nothing, System.Int32.Parse(Settings("PedDensityNormal")), 1)
-                    TS.PedDensityBoost = IIf(Settings("PedDensityBoost") IsNot Nothing, System.Int32.Parse(Settings("PedDensityBoost")), 3)
-                    TS.UseExtraMayhem = IIf(Settings("UseExtraMayhem") IsNot Nothing, System.Boolean.Parse(Settings("UseExtraMayhem")), True)
-                    TS.MaxChanceExtraMayhem = IIf(Settings("MaxChanceExtraMayhem") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceExtraMayhem")), 5)
-                    TS.MinDistanceExtraMayhem = IIf(Settings("MinDistanceExtraMayhem") IsNot Nothing, System.Int32.Parse(Settings("MinDistanceExtraMayhem")), 150)
-                    TS.MaxDistanceExtraMayhem = IIf(Settings("MaxDistanceExtraMayhem") IsNot Nothing, System.Int32.Parse(Settings("MaxDistanceExtraMayhem")), 250)
-                    TS.ExtraMayhemPollRadius = IIf(Settings("ExtraMayhemPollRadius") IsNot Nothing, System.Int32.Parse(Settings("ExtraMayhemPollRadius")), 75)
-                    TS.MayhemMinVerticalForce = IIf(Settings("MayhemMinVerticalForce") IsNot Nothing, System.Int32.Parse(Settings("MayhemMinVerticalForce")), 4)
-                    TS.MayhemMaxVerticalForce = IIf(Settings("MayhemMaxVerticalForce") IsNot Nothing, System.Int32.Parse(Settings("MayhemMaxVerticalForce")), 12)
-                    TS.MaxChanceCarExplosion = IIf(Settings("MaxChanceCarExplosion") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarExplosion")), 4)
-                    TS.MaxChanceCarGasStuck = IIf(Settings("MaxChanceCarGasStuck") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarGasStuck")), 2)
-                    TS.MaxGasStuckSpeed = IIf(Settings("MaxGasStuckSpeed") IsNot Nothing, System.Int32.Parse(Settings("MaxGasStuckSpeed")), 2)
-                    TS.MaxChanceVisualExplosion = IIf(Settings("MaxChanceVisualExplosion") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceVisualExplosion")), 2)
-                    TS.MaxChanceCarBadDriver = IIf(Settings("MaxChanceCarBadDriver") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarBadDriver")), 2)
-                    TS.MaxChanceEngineFire = IIf(Settings("MaxChanceEngineFire") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceEngineFire")), 3)
-                    TS.MaxChanceGasTankFire = IIf(Settings("MaxChanceGasTankFire") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceGasTankFire")), 3)
-                    TS.MaxChancePedExplosion = IIf(Settings("MaxChancePedExplosion") IsNot Nothing, System.Int32.Parse(Settings("MaxChancePedExplosion")), 6)
-                    TS.MaxMayhemPerTick = IIf(Settings("MaxMayhemPerTick") IsNot Nothing, System.Int32.Parse(Settings("MaxMayhemPerTick")), 5)
-                    TS.MaxMayhemTotalActiveAllowed = IIf(Settings("MaxMayhemTotalActiveAllowed") IsNot Nothing, System.Int32.Parse(Settings("MaxMayhemTotalActiveAllowed")), 8)
-                    TS.WeaponMaxChanceAssaultRifle_AK47 = IIf(Settings("WeaponMaxChanceAssaultRifle_AK47") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceAssaultRifle_AK47")), 99000)
-                    TS.WeaponMaxChanceAssaultRifle_M4 = IIf(Settings("WeaponMaxChanceAssaultRifle_M4") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceAssaultRifle_M4")), 99000)
-                    TS.WeaponMaxChanceBarettaShotgun = IIf(Settings("WeaponMaxChanceBarettaShotgun") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceBarettaShotgun")), 99000)
-                    TS.WeaponMaxChanceBaseballBat = IIf(Settings("WeaponMaxChanceBaseballBat") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceBaseballBat")), 99000)
-                    TS.WeaponMaxChanceBasicShotgun = IIf(Settings("WeaponMaxChanceBasicShotgun") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceBasicShotgun")), 99000)
-                    TS.WeaponMaxChanceBasicSniperRifle = IIf(Settings("WeaponMaxChanceBasicSniperRifle") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceBasicSniperRifle")), 99000)
-                    TS.WeaponMaxChanceDesertEagle = IIf(Settings("WeaponMaxChanceDesertEagle") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceDesertEagle")), 99000)
-                    TS.WeaponMaxChanceGlock = IIf(Settings("WeaponMaxChanceGlock") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceGlock")), 99000)
-                    TS.WeaponMaxChanceGrenades = IIf(Settings("WeaponMaxChanceGrenades") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceGrenades")), 99000)
-                    TS.WeaponMaxChanceKnife = IIf(Settings("WeaponMaxChanceKnife") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceKnife")), 99000)
-                    TS.WeaponMaxChanceMolotovCocktails = IIf(Settings("WeaponMaxChanceMolotovCocktails") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceMolotovCocktails")), 99000)
-                    TS.WeaponMaxChanceMP5 = IIf(Settings("WeaponMaxChanceMP5") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceMP5")), 99000)
-                    TS.WeaponMaxChanceRocketLauncher = IIf(Settings("WeaponMaxChanceRocketLauncher") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceRocketLauncher")), 99000)
-                    TS.WeaponMaxChanceSniperRifle_M40A1 = IIf(Settings("WeaponMaxChanceSniperRifle_M40A1") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceSniperRifle_M40A1")), 99000)
-                    TS.WeaponMaxChanceUzi = IIf(Settings("WeaponMaxChanceUzi") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceUzi")), 99000)
+                    TS.ShowDebug = If(Settings("ShowDebug") IsNot Nothing, System.Boolean.Parse(Settings("ShowDebug")), False)
+                    TS.UseFileLog = If(Settings("UseFileLog") IsNot Nothing, System.Boolean.Parse(Settings("UseFileLog")), False)
+                    TS.Include = If(Settings("Include") IsNot Nothing, System.Boolean.Parse(Settings("Include")), False)
+                    TS.MaxArmorMin = If(Settings("MaxArmorMin") IsNot Nothing, System.Int32.Parse(Settings("MaxArmorMin")), 50)
+                    TS.MaxArmorMax = If(Settings("MaxArmorMax") IsNot Nothing, System.Int32.Parse(Settings("MaxArmorMax")), 250)
+                    TS.MaxHealthMin = If(Settings("MaxHealthMin") IsNot Nothing, System.Int32.Parse(Settings("MaxHealthMin")), 50)
+                    TS.MaxHealthMax = If(Settings("MaxHealthMax") IsNot Nothing, System.Int32.Parse(Settings("MaxHealthMax")), 250)
+                    TS.AmmoMin = If(Settings("AmmoMin") IsNot Nothing, System.Int32.Parse(Settings("AmmoMin")), 100)
+                    TS.AmmoMax = If(Settings("AmmoMax") IsNot Nothing, System.Int32.Parse(Settings("AmmoMax")), 500)
+                    TS.MoneyMin = If(Settings("MoneyMin") IsNot Nothing, System.Int32.Parse(Settings("MoneyMin")), 5)
+                    TS.MoneyMax = If(Settings("MoneyMax") IsNot Nothing, System.Int32.Parse(Settings("MoneyMax")), 200)
+                    TS.CreateBlip = If(Settings("CreateBlip") IsNot Nothing, System.Boolean.Parse(Settings("CreateBlip")), False)
+                    TS.AttackPoliceOnSight = If(Settings("AttackPoliceOnSight") IsNot Nothing, System.Boolean.Parse(Settings("AttackPoliceOnSight")), False)
+                    TS.SenseRange = If(Settings("SenseRange") IsNot Nothing, System.Int32.Parse(Settings("SenseRange")), -1)
+                    TS.WillDoDrivebys = If(Settings("WillDoDrivebys") IsNot Nothing, System.Boolean.Parse(Settings("WillDoDrivebys")), False)
+                    TS.AccuracyMin = If(Settings("AccuracyMin") IsNot Nothing, System.Int32.Parse(Settings("AccuracyMin")), 50)
+                    TS.AccuracyMax = If(Settings("AccuracyMax") IsNot Nothing, System.Int32.Parse(Settings("AccuracyMax")), 85)
+                    TS.WantedByPoliceMaxChance = If(Settings("WantedByPoliceMaxChance") IsNot Nothing, System.Int32.Parse(Settings("WantedByPoliceMaxChance")), 10)
+                    TS.AlsoAttacksPlayerMaxChance = If(Settings("AlsoAttacksPlayerMaxChance") IsNot Nothing, System.Int32.Parse(Settings("AlsoAttacksPlayerMaxChance")), 10)
+                    TS.MaxPollRadius = If(Settings("MaxPollRadius") IsNot Nothing, System.Int32.Parse(Settings("MaxPollRadius")), 200)
+                    TS.MaxCarCrewRetentionDistance = If(Settings("MaxCarCrewRetentionDistance") IsNot Nothing, System.Int32.Parse(Settings("MaxCarCrewRetentionDistance")), 150)
+                    TS.MaxChanceStreetThugCreated = If(Settings("MaxChanceStreetThugCreated") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceStreetThugCreated")), 3)
+                    TS.MinDistancePopInVehicle = If(Settings("MinDistancePopInVehicle") IsNot Nothing, System.Int32.Parse(Settings("MinDistancePopInVehicle")), 40)
+                    TS.MaxChanceVehicleGetsTrashed = If(Settings("MaxChanceVehicleGetsTrashed") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceVehicleGetsTrashed")), 25)
+                    TS.MaxChanceDriverHeartattack = If(Settings("MaxChanceDriverHeartattack") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceDriverHeartattack")), 5)
+                    TS.MaxChanceOccupantCombusts = If(Settings("MaxChanceOccupantCombusts") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceOccupantCombusts")), 15)
+                    TS.MaxChanceDriverHeartBurn = If(Settings("MaxChanceDriverHeartBurn") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceDriverHeartBurn")), 4)
+                    TS.PedDensityNormal = If(Settings("PedDensityNormal") IsNot Nothing, System.Int32.Parse(Settings("PedDensityNormal")), 1)
+                    TS.PedDensityBoost = If(Settings("PedDensityBoost") IsNot Nothing, System.Int32.Parse(Settings("PedDensityBoost")), 3)
+                    TS.UseExtraMayhem = If(Settings("UseExtraMayhem") IsNot Nothing, System.Boolean.Parse(Settings("UseExtraMayhem")), True)
+                    TS.MaxChanceExtraMayhem = If(Settings("MaxChanceExtraMayhem") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceExtraMayhem")), 5)
+                    TS.MinDistanceExtraMayhem = If(Settings("MinDistanceExtraMayhem") IsNot Nothing, System.Int32.Parse(Settings("MinDistanceExtraMayhem")), 150)
+                    TS.MaxDistanceExtraMayhem = If(Settings("MaxDistanceExtraMayhem") IsNot Nothing, System.Int32.Parse(Settings("MaxDistanceExtraMayhem")), 250)
+                    TS.ExtraMayhemPollRadius = If(Settings("ExtraMayhemPollRadius") IsNot Nothing, System.Int32.Parse(Settings("ExtraMayhemPollRadius")), 75)
+                    TS.MayhemMinVerticalForce = If(Settings("MayhemMinVerticalForce") IsNot Nothing, System.Int32.Parse(Settings("MayhemMinVerticalForce")), 4)
+                    TS.MayhemMaxVerticalForce = If(Settings("MayhemMaxVerticalForce") IsNot Nothing, System.Int32.Parse(Settings("MayhemMaxVerticalForce")), 12)
+                    TS.MaxChanceCarExplosion = If(Settings("MaxChanceCarExplosion") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarExplosion")), 4)
+                    TS.MaxChanceCarGasStuck = If(Settings("MaxChanceCarGasStuck") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarGasStuck")), 2)
+                    TS.MaxGasStuckSpeed = If(Settings("MaxGasStuckSpeed") IsNot Nothing, System.Int32.Parse(Settings("MaxGasStuckSpeed")), 2)
+                    TS.MaxChanceVisualExplosion = If(Settings("MaxChanceVisualExplosion") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceVisualExplosion")), 2)
+                    TS.MaxChanceCarBadDriver = If(Settings("MaxChanceCarBadDriver") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarBadDriver")), 2)
+                    TS.MaxChanceEngineFire = If(Settings("MaxChanceEngineFire") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceEngineFire")), 3)
+                    TS.MaxChanceGasTankFire = If(Settings("MaxChanceGasTankFire") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceGasTankFire")), 3)
+                    TS.MaxChancePedExplosion = If(Settings("MaxChancePedExplosion") IsNot Nothing, System.Int32.Parse(Settings("MaxChancePedExplosion")), 6)
+                    TS.MaxMayhemPerTick = If(Settings("MaxMayhemPerTick") IsNot Nothing, System.Int32.Parse(Settings("MaxMayhemPerTick")), 5)
+                    TS.MaxMayhemTotalActiveAllowed = If(Settings("MaxMayhemTotalActiveAllowed") IsNot Nothing, System.Int32.Parse(Settings("MaxMayhemTotalActiveAllowed")), 8)
+                    TS.WeaponMaxChanceAssaultRifle_AK47 = If(Settings("WeaponMaxChanceAssaultRifle_AK47") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceAssaultRifle_AK47")), 99000)
+                    TS.WeaponMaxChanceAssaultRifle_M4 = If(Settings("WeaponMaxChanceAssaultRifle_M4") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceAssaultRifle_M4")), 99000)
+                    TS.WeaponMaxChanceBarettaShotgun = If(Settings("WeaponMaxChanceBarettaShotgun") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceBarettaShotgun")), 99000)
+                    TS.WeaponMaxChanceBaseballBat = If(Settings("WeaponMaxChanceBaseballBat") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceBaseballBat")), 99000)
+                    TS.WeaponMaxChanceBasicShotgun = If(Settings("WeaponMaxChanceBasicShotgun") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceBasicShotgun")), 99000)
+                    TS.WeaponMaxChanceBasicSniperRifle = If(Settings("WeaponMaxChanceBasicSniperRifle") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceBasicSniperRifle")), 99000)
+                    TS.WeaponMaxChanceDesertEagle = If(Settings("WeaponMaxChanceDesertEagle") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceDesertEagle")), 99000)
+                    TS.WeaponMaxChanceGlock = If(Settings("WeaponMaxChanceGlock") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceGlock")), 99000)
+                    TS.WeaponMaxChanceGrenades = If(Settings("WeaponMaxChanceGrenades") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceGrenades")), 99000)
+                    TS.WeaponMaxChanceKnife = If(Settings("WeaponMaxChanceKnife") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceKnife")), 99000)
+                    TS.WeaponMaxChanceMolotovCocktails = If(Settings("WeaponMaxChanceMolotovCocktails") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceMolotovCocktails")), 99000)
+                    TS.WeaponMaxChanceMP5 = If(Settings("WeaponMaxChanceMP5") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceMP5")), 99000)
+                    TS.WeaponMaxChanceRocketLauncher = If(Settings("WeaponMaxChanceRocketLauncher") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceRocketLauncher")), 99000)
+                    TS.WeaponMaxChanceSniperRifle_M40A1 = If(Settings("WeaponMaxChanceSniperRifle_M40A1") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceSniperRifle_M40A1")), 99000)
+                    TS.WeaponMaxChanceUzi = If(Settings("WeaponMaxChanceUzi") IsNot Nothing, System.Int32.Parse(Settings("WeaponMaxChanceUzi")), 99000)
                     ' Stored as a bare file name exactly as given. Init does not check that the
                     ' file exists.
-                    TS.AmbientWarsModelListFile = IIf(Settings("AmbientWarsModelListFile") IsNot Nothing, Settings("AmbientWarsModelListFile").ToString, "AmbientWarsModelList.txt")
+                    TS.AmbientWarsModelListFile = If(Settings("AmbientWarsModelListFile") IsNot Nothing, Settings("AmbientWarsModelListFile").ToString, "AmbientWarsModelList.txt")
                     ' Separate from Player.ThrottleCode because the section prefix keeps the keys
                     ' apart; the fallback here is 200 rather than 50.
-                    TS.ThrottleCode = IIf(Settings("ThrottleCode") IsNot Nothing, System.Int32.Parse(Settings("ThrottleCode")), 200)
-                    TS.ThrottleCodeFine = IIf(Settings("ThrottleCodeFine") IsNot Nothing, System.Int32.Parse(Settings("ThrottleCodeFine")), 20)
-                    TS.WarTickRate = IIf(Settings("WarTickRate") IsNot Nothing, System.Int32.Parse(Settings("WarTickRate")), 250)
-                    TS.DropsWeaponsOnDeath = IIf(Settings("DropsWeaponsOnDeath") IsNot Nothing, System.Boolean.Parse(Settings("DropsWeaponsOnDeath")), False)
-                    TS.MaxChanceViolentOccupantsAhead = IIf(Settings("MaxChanceViolentOccupantsAhead") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceViolentOccupantsAhead")), 2)
-                    TS.MaxViolentOccupantsAhead = IIf(Settings("MaxViolentOccupantsAhead") IsNot Nothing, System.Int32.Parse(Settings("MaxViolentOccupantsAhead")), 8)
-                    TS.MinCarForwardViolenceConeAmount = IIf(Settings("MinCarForwardViolenceConeAmount") IsNot Nothing, System.Int32.Parse(Settings("MinCarForwardViolenceConeAmount")), 5)
-                    TS.MaxCarForwardViolenceConeAmount = IIf(Settings("MaxCarForwardViolenceConeAmount") IsNot Nothing, System.Int32.Parse(Settings("MaxCarForwardViolenceConeAmount")), 45)
-                    TS.MaxChanceViolentOccupantsTorchDriver = IIf(Settings("MaxChanceViolentOccupantsTorchDriver") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceViolentOccupantsTorchDriver")), 3)
-                    TS.UseCarCrews = IIf(Settings("UseCarCrews") IsNot Nothing, System.Boolean.Parse(Settings("UseCarCrews")), True)
-                    TS.UseStreetThugs = IIf(Settings("UseStreetThugs") IsNot Nothing, System.Boolean.Parse(Settings("UseStreetThugs")), True)
-                    TS.MaxChanceCarCrewCreated = IIf(Settings("MaxChanceCarCrewCreated") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarCrewCreated")), 2)
-                    TS.MaxChanceCarCrewIsFull = IIf(Settings("MaxChanceCarCrewIsFull") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarCrewIsFull")), 4)
-                    TS.MaxChanceCarCrewHasTargets = IIf(Settings("MaxChanceCarCrewHasTargets") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarCrewHasTargets")), 4)
-                    TS.MaxChanceCarCrewInAnarchy = IIf(Settings("MaxChanceCarCrewInAnarchy") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarCrewInAnarchy")), 5)
-                    TS.MaxChanceCarCrewNapalm = IIf(Settings("MaxChanceCarCrewNapalm") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarCrewNapalm")), 5)
-                    TS.MaxCarCrewsPerTick = IIf(Settings("MaxCarCrewsPerTick") IsNot Nothing, System.Int32.Parse(Settings("MaxCarCrewsPerTick")), 2)
-                    TS.MaxCarCrews = IIf(Settings("MaxCarCrews") IsNot Nothing, System.Int32.Parse(Settings("MaxCarCrews")), 4)
-                    TS.MaxCarCrewMembers = IIf(Settings("MaxCarCrewMembers") IsNot Nothing, System.Int32.Parse(Settings("MaxCarCrewMembers")), 2)
-                    TS.MinCarCrewPollRadius = IIf(Settings("MinCarCrewPollRadius") IsNot Nothing, System.Int32.Parse(Settings("MinCarCrewPollRadius")), 2)
-                    TS.MaxCarCrewPollRadius = IIf(Settings("MaxCarCrewPollRadius") IsNot Nothing, System.Int32.Parse(Settings("MaxCarCrewPollRadius")), 2)
-                    TS.AmbientWarsCrewCarExclusionFile = IIf(Settings("AmbientWarsCrewCarExclusionFile") IsNot Nothing, Settings("AmbientWarsCrewCarExclusionFile").ToString, "AmbientWarsCrewCarExclusionList.txt")
-                    TS.MaxCrewAge = IIf(Settings("MaxCrewAge") IsNot Nothing, System.Int32.Parse(Settings("MaxCrewAge")), 5)
-                    TS.MaxStreetAge = IIf(Settings("MaxStreetAge") IsNot Nothing, System.Int32.Parse(Settings("MaxStreetAge")), 5)
-                    TS.MaxCarCrewLeaderTargetPollRadius = IIf(Settings("MaxCarCrewLeaderTargetPollRadius") IsNot Nothing, System.Int32.Parse(Settings("MaxCarCrewLeaderTargetPollRadius")), 25)
-                    TS.MaxChanceCrewMemberHasDriveByWeapon = IIf(Settings("MaxChanceCrewMemberHasDriveByWeapon") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCrewMemberHasDriveByWeapon")), 2)
-                    TS.DumpMemoryOnWarTick = IIf(Settings("DumpMemoryOnWarTick") IsNot Nothing, System.Boolean.Parse(Settings("DumpMemoryOnWarTick")), False)
-                    TS.DumpPedInfoBlock = IIf(Settings("DumpPedInfoBlock") IsNot Nothing, System.Boolean.Parse(Settings("DumpPedInfoBlock")), False)
-                    TS.LogThreadThrottle = IIf(Settings("LogThreadThrottle") IsNot Nothing, System.Int32.Parse(Settings("LogThreadThrottle")), 250)
-                    TS.LogThreadThunker = IIf(Settings("LogThreadThunker") IsNot Nothing, System.Int32.Parse(Settings("LogThreadThunker")), 1000)
-                    TS.MaxStreetThugCanExist = IIf(Settings("MaxStreetThugCanExist") IsNot Nothing, System.Int32.Parse(Settings("MaxStreetThugCanExist")), 8)
-                    TS.MinStreetThugSpawnDistance = IIf(Settings("MinStreetThugSpawnDistance") IsNot Nothing, System.Int32.Parse(Settings("MinStreetThugSpawnDistance")), 45)
-                    TS.MaxStreetThugSpawnDistance = IIf(Settings("MaxStreetThugSpawnDistance") IsNot Nothing, System.Int32.Parse(Settings("MaxStreetThugSpawnDistance")), 75)
-                    TS.MaxStreetThugRetentionDistance = IIf(Settings("MaxStreetThugRetentionDistance") IsNot Nothing, System.Int32.Parse(Settings("MaxStreetThugRetentionDistance")), 100)
+                    TS.ThrottleCode = If(Settings("ThrottleCode") IsNot Nothing, System.Int32.Parse(Settings("ThrottleCode")), 200)
+                    TS.ThrottleCodeFine = If(Settings("ThrottleCodeFine") IsNot Nothing, System.Int32.Parse(Settings("ThrottleCodeFine")), 20)
+                    TS.WarTickRate = If(Settings("WarTickRate") IsNot Nothing, System.Int32.Parse(Settings("WarTickRate")), 250)
+                    TS.DropsWeaponsOnDeath = If(Settings("DropsWeaponsOnDeath") IsNot Nothing, System.Boolean.Parse(Settings("DropsWeaponsOnDeath")), False)
+                    TS.MaxChanceViolentOccupantsAhead = If(Settings("MaxChanceViolentOccupantsAhead") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceViolentOccupantsAhead")), 2)
+                    TS.MaxViolentOccupantsAhead = If(Settings("MaxViolentOccupantsAhead") IsNot Nothing, System.Int32.Parse(Settings("MaxViolentOccupantsAhead")), 8)
+                    TS.MinCarForwardViolenceConeAmount = If(Settings("MinCarForwardViolenceConeAmount") IsNot Nothing, System.Int32.Parse(Settings("MinCarForwardViolenceConeAmount")), 5)
+                    TS.MaxCarForwardViolenceConeAmount = If(Settings("MaxCarForwardViolenceConeAmount") IsNot Nothing, System.Int32.Parse(Settings("MaxCarForwardViolenceConeAmount")), 45)
+                    TS.MaxChanceViolentOccupantsTorchDriver = If(Settings("MaxChanceViolentOccupantsTorchDriver") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceViolentOccupantsTorchDriver")), 3)
+                    TS.UseCarCrews = If(Settings("UseCarCrews") IsNot Nothing, System.Boolean.Parse(Settings("UseCarCrews")), True)
+                    TS.UseStreetThugs = If(Settings("UseStreetThugs") IsNot Nothing, System.Boolean.Parse(Settings("UseStreetThugs")), True)
+                    TS.MaxChanceCarCrewCreated = If(Settings("MaxChanceCarCrewCreated") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarCrewCreated")), 2)
+                    TS.MaxChanceCarCrewIsFull = If(Settings("MaxChanceCarCrewIsFull") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarCrewIsFull")), 4)
+                    TS.MaxChanceCarCrewHasTargets = If(Settings("MaxChanceCarCrewHasTargets") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarCrewHasTargets")), 4)
+                    TS.MaxChanceCarCrewInAnarchy = If(Settings("MaxChanceCarCrewInAnarchy") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarCrewInAnarchy")), 5)
+                    TS.MaxChanceCarCrewNapalm = If(Settings("MaxChanceCarCrewNapalm") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCarCrewNapalm")), 5)
+                    TS.MaxCarCrewsPerTick = If(Settings("MaxCarCrewsPerTick") IsNot Nothing, System.Int32.Parse(Settings("MaxCarCrewsPerTick")), 2)
+                    TS.MaxCarCrews = If(Settings("MaxCarCrews") IsNot Nothing, System.Int32.Parse(Settings("MaxCarCrews")), 4)
+                    TS.MaxCarCrewMembers = If(Settings("MaxCarCrewMembers") IsNot Nothing, System.Int32.Parse(Settings("MaxCarCrewMembers")), 2)
+                    TS.MinCarCrewPollRadius = If(Settings("MinCarCrewPollRadius") IsNot Nothing, System.Int32.Parse(Settings("MinCarCrewPollRadius")), 2)
+                    TS.MaxCarCrewPollRadius = If(Settings("MaxCarCrewPollRadius") IsNot Nothing, System.Int32.Parse(Settings("MaxCarCrewPollRadius")), 2)
+                    TS.AmbientWarsCrewCarExclusionFile = If(Settings("AmbientWarsCrewCarExclusionFile") IsNot Nothing, Settings("AmbientWarsCrewCarExclusionFile").ToString, "AmbientWarsCrewCarExclusionList.txt")
+                    TS.MaxCrewAge = If(Settings("MaxCrewAge") IsNot Nothing, System.Int32.Parse(Settings("MaxCrewAge")), 5)
+                    TS.MaxStreetAge = If(Settings("MaxStreetAge") IsNot Nothing, System.Int32.Parse(Settings("MaxStreetAge")), 5)
+                    TS.MaxCarCrewLeaderTargetPollRadius = If(Settings("MaxCarCrewLeaderTargetPollRadius") IsNot Nothing, System.Int32.Parse(Settings("MaxCarCrewLeaderTargetPollRadius")), 25)
+                    TS.MaxChanceCrewMemberHasDriveByWeapon = If(Settings("MaxChanceCrewMemberHasDriveByWeapon") IsNot Nothing, System.Int32.Parse(Settings("MaxChanceCrewMemberHasDriveByWeapon")), 2)
+                    TS.DumpMemoryOnWarTick = If(Settings("DumpMemoryOnWarTick") IsNot Nothing, System.Boolean.Parse(Settings("DumpMemoryOnWarTick")), False)
+                    TS.DumpPedInfoBlock = If(Settings("DumpPedInfoBlock") IsNot Nothing, System.Boolean.Parse(Settings("DumpPedInfoBlock")), False)
+                    TS.LogThreadThrottle = If(Settings("LogThreadThrottle") IsNot Nothing, System.Int32.Parse(Settings("LogThreadThrottle")), 250)
+                    TS.LogThreadThunker = If(Settings("LogThreadThunker") IsNot Nothing, System.Int32.Parse(Settings("LogThreadThunker")), 1000)
+                    TS.MaxStreetThugCanExist = If(Settings("MaxStreetThugCanExist") IsNot Nothing, System.Int32.Parse(Settings("MaxStreetThugCanExist")), 8)
+                    TS.MinStreetThugSpawnDistance = If(Settings("MinStreetThugSpawnDistance") IsNot Nothing, System.Int32.Parse(Settings("MinStreetThugSpawnDistance")), 45)
+                    TS.MaxStreetThugSpawnDistance = If(Settings("MaxStreetThugSpawnDistance") IsNot Nothing, System.Int32.Parse(Settings("MaxStreetThugSpawnDistance")), 75)
+                    TS.MaxStreetThugRetentionDistance = If(Settings("MaxStreetThugRetentionDistance") IsNot Nothing, System.Int32.Parse(Settings("MaxStreetThugRetentionDistance")), 100)
 
                 ElseIf TypeOf Me Is CivSettings Then
                     If Settings.Count <= 0 Then Exit Function 'invalid Settings File processed
 
                     Dim CS As CivSettings = DirectCast(Me, CivSettings)
-                    CS.ShowDebug = IIf(Settings("ShowDebug") IsNot Nothing, System.Boolean.Parse(Settings("ShowDebug")), False)
-                    CS.Include = IIf(Settings("Include") IsNot Nothing, System.Boolean.Parse(Settings("Include")), False)
-                    CS.MaxArmorMin = IIf(Settings("MaxArmorMin") IsNot Nothing, System.Int32.Parse(Settings("MaxArmorMin")), 50)
-                    CS.MaxArmorMax = IIf(Settings("MaxArmorMax") IsNot Nothing, System.Int32.Parse(Settings("MaxArmorMax")), 250)
-                    CS.MaxHealthMin = IIf(Settings("MaxHealthMin") IsNot Nothing, System.Int32.Parse(Settings("MaxHealthMin")), 50)
-                    CS.MaxHealthMax = IIf(Settings("MaxHealthMax") IsNot Nothing, System.Int32.Parse(Settings("MaxHealthMax")), 250)
-                    CS.AmmoMin = IIf(Settings("AmmoMin") IsNot Nothing, System.Int32.Parse(Settings("AmmoMin")), 100)
-                    CS.AmmoMax = IIf(Settings("AmmoMax") IsNot Nothing, System.Int32.Parse(Settings("AmmoMax")), 500)
-                    CS.MoneyMin = IIf(Settings("MoneyMin") IsNot Nothing, System.Int32.Parse(Settings("MoneyMin")), 5)
-                    CS.MoneyMax = IIf(Settings("MoneyMax") IsNot Nothing, System.Int32.Parse(Settings("MoneyMax")), 200)
-                    CS.CreateBlip = IIf(Settings("CreateBlip") IsNot Nothing, System.Boolean.Parse(Settings("CreateBlip")), False)
-                    CS.AttackPoliceOnSight = IIf(Settings("AttackPoliceOnSight") IsNot Nothing, System.Boolean.Parse(Settings("AttackPoliceOnSight")), False)
-                    CS.SenseRange = IIf(Settings("SenseRange") IsNot Nothing, System.Int32.Parse(Settings("SenseRange")), -1)
-                    CS.WillDoDrivebys = IIf(Settings("WillDoDrivebys") IsNot Nothing, System.Boolean.Parse(Settings("WillDoDrivebys")), False)
-                    CS.AccuracyMin = IIf(Settings("AccuracyMin") IsNot Nothing, System.Int32.Parse(Settings("AccuracyMin")), 50)
-                    CS.AccuracyMax = IIf(Settings("AccuracyMax") IsNot Nothing, System.Int32.Parse(Settings("AccuracyMax")), 85)
-                    CS.WantedByPoliceMaxChance = IIf(Settings("WantedByPoliceMaxChance") IsNot Nothing, System.Int32.Parse(Settings("WantedByPoliceMaxChance")), 10)
-                    CS.AlsoAttacksPlayerMaxChance = IIf(Settings("AlsoAttacksPlayerMaxChance") IsNot Nothing, System.Int32.Parse(Settings("AlsoAttacksPlayerMaxChance")), 10)
-                    CS.MaxPollRadius = IIf(Settings("MaxPollRadius") IsNot Nothing, System.Int32.Parse(Settings("MaxCanExist")), 200)
-                    CS.MaxCarCrewRetentionDistance = IIf(Settings("MaxCarCrewRetentionDistance") IsNot Nothing, System.Int32.Parse(Settings("MaxCarCrewRetentionDistance")), 300)
+                    CS.ShowDebug = If(Settings("ShowDebug") IsNot Nothing, System.Boolean.Parse(Settings("ShowDebug")), False)
+                    CS.Include = If(Settings("Include") IsNot Nothing, System.Boolean.Parse(Settings("Include")), False)
+                    CS.MaxArmorMin = If(Settings("MaxArmorMin") IsNot Nothing, System.Int32.Parse(Settings("MaxArmorMin")), 50)
+                    CS.MaxArmorMax = If(Settings("MaxArmorMax") IsNot Nothing, System.Int32.Parse(Settings("MaxArmorMax")), 250)
+                    CS.MaxHealthMin = If(Settings("MaxHealthMin") IsNot Nothing, System.Int32.Parse(Settings("MaxHealthMin")), 50)
+                    CS.MaxHealthMax = If(Settings("MaxHealthMax") IsNot Nothing, System.Int32.Parse(Settings("MaxHealthMax")), 250)
+                    CS.AmmoMin = If(Settings("AmmoMin") IsNot Nothing, System.Int32.Parse(Settings("AmmoMin")), 100)
+                    CS.AmmoMax = If(Settings("AmmoMax") IsNot Nothing, System.Int32.Parse(Settings("AmmoMax")), 500)
+                    CS.MoneyMin = If(Settings("MoneyMin") IsNot Nothing, System.Int32.Parse(Settings("MoneyMin")), 5)
+                    CS.MoneyMax = If(Settings("MoneyMax") IsNot Nothing, System.Int32.Parse(Settings("MoneyMax")), 200)
+                    CS.CreateBlip = If(Settings("CreateBlip") IsNot Nothing, System.Boolean.Parse(Settings("CreateBlip")), False)
+                    CS.AttackPoliceOnSight = If(Settings("AttackPoliceOnSight") IsNot Nothing, System.Boolean.Parse(Settings("AttackPoliceOnSight")), False)
+                    CS.SenseRange = If(Settings("SenseRange") IsNot Nothing, System.Int32.Parse(Settings("SenseRange")), -1)
+                    CS.WillDoDrivebys = If(Settings("WillDoDrivebys") IsNot Nothing, System.Boolean.Parse(Settings("WillDoDrivebys")), False)
+                    CS.AccuracyMin = If(Settings("AccuracyMin") IsNot Nothing, System.Int32.Parse(Settings("AccuracyMin")), 50)
+                    CS.AccuracyMax = If(Settings("AccuracyMax") IsNot Nothing, System.Int32.Parse(Settings("AccuracyMax")), 85)
+                    CS.WantedByPoliceMaxChance = If(Settings("WantedByPoliceMaxChance") IsNot Nothing, System.Int32.Parse(Settings("WantedByPoliceMaxChance")), 10)
+                    CS.AlsoAttacksPlayerMaxChance = If(Settings("AlsoAttacksPlayerMaxChance") IsNot Nothing, System.Int32.Parse(Settings("AlsoAttacksPlayerMaxChance")), 10)
+                    CS.MaxPollRadius = If(Settings("MaxPollRadius") IsNot Nothing, System.Int32.Parse(Settings("MaxPollRadius")), 200)
+                    CS.MaxCarCrewRetentionDistance = If(Settings("MaxCarCrewRetentionDistance") IsNot Nothing, System.Int32.Parse(Settings("MaxCarCrewRetentionDistance")), 300)
 
                 Else
                     ' Any other subclass of GenericSettingsBase is rejected, but only after its
                     ' settings file has been read.
                     Throw New System.Exception("Unknown Type passed for Loading in GenericSettingsBase.Load() = " & Me.GetType.ToString)
                 End If
+                Return True
             Catch ex As Exception
                 Throw ex
             End Try
@@ -270,8 +272,8 @@ Public Class WarTools
 
         ''' <summary>
         ''' Collects the "key=value" lines carrying this settings type's prefix into a
-        ''' string-to-string collection, with the prefix removed. It never throws; a failure shows
-        ''' only as a CON message and a short or empty result.
+        ''' string-to-string collection, with the prefix removed. A failure is reported as a CON
+        ''' message and then thrown.
         ''' </summary>
         Public Function LoadSettingsFile(ByVal FileToLoad As String, ByVal TypeToLoad As GenericSettingsBase) As System.Data.PropertyCollection
             Dim msg As String = "LoadSettingsFile() "
@@ -281,7 +283,7 @@ Public Class WarTools
             Dim TextLine As String = ""
             Dim TextLineSplit As String()
             Try
-                file = New FileStream(IO.Path.Combine(GameFolder, AmbientWarsFile), FileMode.Open)
+                file = New FileStream(IO.Path.Combine(GameFolder, AmbientWarsFile), FileMode.Open, FileAccess.Read, FileShare.Read)
                 sr = New StreamReader(file)
 
                 Do While Not sr.EndOfStream
@@ -311,7 +313,7 @@ Public Class WarTools
                         ' Add and stops reading at the duplicate. Lookups are case-sensitive, so
                         ' "showdebug" in the file does not satisfy Settings("ShowDebug").
                         Output.Add(TextLineSplit(0).ToString.Trim, TextLineSplit(1).ToString.Trim)
-                    ElseIf TypeOf TypeToLoad Is ThugSettings AndAlso TextLine.StartsWith("Thug.") Then
+                    ElseIf TypeOf TypeToLoad Is ThugSettings AndAlso TypeOf TypeToLoad IsNot CivSettings AndAlso TextLine.StartsWith("Thug.") Then
                         CON(msg & "Loading Thug Setting " & TextLine)
                         TextLine = TextLine.Replace("Thug.", "")
                         TextLineSplit = Split(TextLine, "=")
@@ -329,9 +331,10 @@ Public Class WarTools
                 Loop
 
             Catch ex As Exception
-                ' Read errors are logged through CON and swallowed. Lines added before the failure
-                ' are still returned, and a file that cannot be opened gives an empty collection.
+                ' Read errors are logged through CON and thrown on, so Init does not go on with the
+                ' lines read before the failure.
                 CON(msg & ex.Message)
+                Throw
             Finally
                 If sr IsNot Nothing Then
                     sr.Close()
@@ -470,11 +473,11 @@ Public Class WarTools
                         AVersion = AssemblyVersion
                     End SyncLock
 
-                    ' A failed delete is ignored. If the file is still held open elsewhere, the
-                    ' open below throws, the thread ends without writing anything, and Ready is
-                    ' never set.
+                    ' Only the first Start deletes the old log; later ones append to it. A failed
+                    ' delete is ignored. If the file is still held open elsewhere, the open below
+                    ' throws, the thread ends without writing anything, and Ready is never set.
                     Try
-                        If My.Computer.FileSystem.FileExists(LogFile) Then My.Computer.FileSystem.DeleteFile(LogFile)
+                        If StartStopOpenMode = FileMode.Create AndAlso My.Computer.FileSystem.FileExists(LogFile) Then My.Computer.FileSystem.DeleteFile(LogFile)
                     Catch
                     End Try
                     file = New FileStream(LogFile, StartStopOpenMode)

@@ -18,9 +18,9 @@ Partial Public Class ThugLogic
             Friend ReadOnly Property TotalCars As Integer
                 Get
                     Static _BugHdr As String = "TotalCars() "
-                    If BUG Then LOG(_BugHdr & "Returning Crs: " & mCars.Count.ToString, False)
                     ' Returns 0 when the list is Nothing.
                     If mCars Is Nothing Then Return 0
+                    If BUG Then LOG(_BugHdr & "Returning Crs: " & mCars.Count.ToString, False)
                     Return mCars.Count
                 End Get
             End Property
@@ -28,9 +28,9 @@ Partial Public Class ThugLogic
             Friend ReadOnly Property TotalPeds As Integer
                 Get
                     Static _BugHdr As String = "TotalPeds() "
-                    If BUG Then LOG(_BugHdr & "Returning Peds: " & mPeds.Count.ToString, False)
                     ' Returns 0 when the list is Nothing.
                     If mPeds Is Nothing Then Return 0
+                    If BUG Then LOG(_BugHdr & "Returning Peds: " & mPeds.Count.ToString, False)
                     Return mPeds.Count
                 End Get
             End Property
@@ -38,7 +38,7 @@ Partial Public Class ThugLogic
             Friend ReadOnly Property Total As Integer
                 Get
                     Static _BugHdr As String = "Total() "
-                    If BUG Then LOG(_BugHdr & "Returning Peds: " & mPeds.Count.ToString & " + Cars: " & mCars.Count.ToString, False)
+                    If BUG Then LOG(_BugHdr & "Returning Peds: " & If(mPeds Is Nothing, 0, mPeds.Count).ToString & " + Cars: " & If(mCars Is Nothing, 0, mCars.Count).ToString, False)
                     ' Each term has its own Nothing check, so a missing list counts as 0.
                     Return (TotalPeds + TotalCars)
                 End Get

@@ -23,6 +23,7 @@ Public Class JobTests
             Assert.Empty(S.Tog.BoundKeys.Concat(S.PlayerScript.BoundKeys).Concat(S.Thug.BoundKeys))
             Assert.Contains(ShownLines(), Function(L) L.StartsWith("[screen] [E] - AmbientWars.ThugLogic.New()   Failed to get a valid HotKey"))
             Assert.Contains(ShownLines(), Function(L) L.StartsWith("[screen] [E] - AmbientWars.PlayerLogic.New()   Failed to get a valid HotKey"))
+            Assert.Contains(ShownLines(), Function(L) L.StartsWith("[screen] [E] - AmbientWars.TogSync.New()   Failed to get a valid HotKey"))
         End Using
     End Sub
 

@@ -59,7 +59,7 @@ Public Class RuleTests
         Assert.Equal(3, TS.MaxCarCrews)
         Assert.False(TS.ShowDebug)
 
-        ' A duplicate key ends the reading there, and Init then finds later keys missing.
+        ' A duplicate key ends the reading there, and the loader and Init throw.
         Dim Lines As List(Of String) = File.ReadAllLines(Path.Combine(Folder, "AmbientWars.ini")).ToList
         Lines.Insert(Lines.FindIndex(Function(L) L.StartsWith("Thug.")) + 1, Lines.First(Function(L) L.StartsWith("Thug.")))
         File.WriteAllLines(Path.Combine(Folder, "Dup.ini"), Lines)
@@ -67,7 +67,7 @@ Public Class RuleTests
         Dim Dup As New ThugSettings
         AddHandler Dup.ConEvent, Sub(M) Said.Add(M)
         Dup.AmbientWarsFile = "Dup.ini" : Dup.GameFolder = Folder
-        Assert.Equal(1, Dup.LoadSettingsFile(Path.Combine(Folder, "Dup.ini"), Dup).Count)
+        Assert.ThrowsAny(Of ArgumentException)(Function() Dup.LoadSettingsFile(Path.Combine(Folder, "Dup.ini"), Dup))
         Assert.Contains(Said, Function(M) M.Contains("LoadSettingsFile() ") AndAlso Not M.Contains("Loading"))
         Assert.ThrowsAny(Of Exception)(Sub() Dup.Init(Folder, "Dup.ini"))
 
@@ -178,6 +178,9 @@ Public Class RuleTests
             Dim WithPlayer As Vehicle = AddCar(60)
             World.ThePlayer.Character.WarpIntoVehicle(WithPlayer, VehicleSeat.RightFront)
             Assert.False(CBool(T.IsCarGoodForMayhem(WithPlayer)))
+            Dim Driven As Vehicle = AddCar(60, WithDriver:=False)
+            World.ThePlayer.Character.WarpIntoVehicle(Driven, VehicleSeat.Driver)
+            Assert.False(CBool(T.IsCarGoodForMayhem(Driven)))
             T.Meta.CarCrews.Objects.Put(Car)
             Assert.False(CBool(T.IsCarGoodForMayhem(Car)))
         End Using
@@ -232,6 +235,41 @@ Public Class RuleTests
             Dim Mission As Vehicle = AddCar(50)
             Mission.isRequiredForMission = True
             Assert.True(T.IsCarRequired({Car, Mission}, Car))
+            Dim NoSeats As Vehicle = AddCar(50, WithDriver:=False)
+            NoSeats.PassengerSeats = 0
+            Me_.WarpIntoVehicle(NoSeats, VehicleSeat.Driver)
+            Assert.True(T.IsCarRequired({NoSeats}, Nothing))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LookAheadAndBehindMoveThePointAtHeadingsBetweenBands()
+        Using W As New ThugAtWar()
+            Dim From As New Vector3(0, 0, 0)
+            For Each Heading As Single In {22.5F, 66.5F, 156.5F, 336.5F}
+                For Each Point As Vector3 In {CType(Invoke(W.T, "LookAheadCarCrews", From, Heading, 25.0F), Vector3), CType(Invoke(W.T, "LookAhead", From, Heading, 25.0F), Vector3), W.T.LookBehindMayhem(From, Heading), W.T.LookAheadMayhem(From, Heading)}
+                    Assert.True(Math.Abs(Point.X) + Math.Abs(Point.Y) > 1, "heading " & Heading & " moves the point")
+                Next
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MayhemCarFailuresSetTheEngineAndTheTankEitherWay()
+        Using W As New ThugAtWar()
+            Dim Car As Vehicle = AddCar(60)
+            ' Off its wheels, the car's stuck gas pedal stops at once and sets no negative health.
+            Car.isOnAllWheels = False
+            Dim Engine As New List(Of Single), Tank As New List(Of Single)
+            For I As Integer = 1 To 30
+                W.T.MayhemCreateRandomCarFailures(Car)
+                Engine.Add(Car.EngineHealth)
+                Tank.Add(Car.PetrolTankHealth)
+            Next
+            For Each Healths As List(Of Single) In {Engine, Tank}
+                Assert.Contains(Healths, Function(H) H > 0)
+                Assert.Contains(Healths, Function(H) H < 0)
+            Next
         End Using
     End Sub
 
