@@ -318,7 +318,7 @@ Public Class PlayerLogic
         btn.Height = 24
         btn.Location = New System.Drawing.Point(lb.Width + 2, 0)
         btn.Text = "Base Color"
-        AddHandler btn.Click, AddressOf AmbientWarsGui_CarColorDiaglog_Click
+        AddHandler btn.Click, AddressOf AmbientWarsGui_CarColorDialog_Click
         Dim DownLoc As System.Drawing.Point = btn.Location
         btn = New Forms.Button
         form_carSelector.Controls.Add(btn)
@@ -326,14 +326,14 @@ Public Class PlayerLogic
         ' Buttons are 24 px high and stacked 26 px apart, at y = 0, 26 and 52.
         btn.Location = New System.Drawing.Point(lb.Width + 2, DownLoc.Y + 26)
         btn.Text = "Feature 1"
-        AddHandler btn.Click, AddressOf AmbientWarsGui_CarColorDiaglog_Click
+        AddHandler btn.Click, AddressOf AmbientWarsGui_CarColorDialog_Click
         DownLoc = btn.Location
         btn = New Forms.Button
         form_carSelector.Controls.Add(btn)
         btn.Height = 24
         btn.Location = New System.Drawing.Point(lb.Width + 2, DownLoc.Y + 26)
         btn.Text = "Feature 2"
-        AddHandler btn.Click, AddressOf AmbientWarsGui_CarColorDiaglog_Click
+        AddHandler btn.Click, AddressOf AmbientWarsGui_CarColorDialog_Click
         ' A saved index that no longer fits the list only shows the error text. The form still
         ' opens.
         Try
@@ -378,7 +378,7 @@ Public Class PlayerLogic
   ''' The button caption selects which color slot is edited, so it must match the captions set in
   ''' AmbientWarsGui_SpawnCar. Cancel keeps the old color.
   ''' </summary>
-  Friend Sub AmbientWarsGui_CarColorDiaglog_Click(ByVal sender As Object, ByVal e As EventArgs)
+  Friend Sub AmbientWarsGui_CarColorDialog_Click(ByVal sender As Object, ByVal e As EventArgs)
     If TypeOf sender Is Forms.Button Then
       Dim btn As Forms.Button = CType(sender, Forms.Button)
       Dim ButtonSelectedColor As ColorIndex = LastSpawnCarColor
@@ -725,7 +725,7 @@ Waiting:
   ''' </summary>
   Public ReadOnly Property PlayerLock As GTA.Player
     Get
-      SyncLock ScriptLocking.PlayerScriptSynnc
+      SyncLock ScriptLocking.PlayerScriptSync
         Return Player
       End SyncLock
     End Get

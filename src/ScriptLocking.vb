@@ -1,6 +1,6 @@
 Public Class ScriptLocking
 
-    Public Shared PlayerScriptSynnc As New Object
+    Public Shared PlayerScriptSync As New Object
     Public Shared ScriptToggleSync As New Object
     Public Shared ConfigFileSync As New Object
 

@@ -336,7 +336,7 @@ Partial Public Class ThugLogic
     ''' still running exit at once. The flag is cleared in Finally, so a thrown error does not block
     ''' later ticks.
     ''' </summary>
-    Friend Sub MetaMaintanenceTick(ByVal sender As Object, ByVal e As EventArgs)
+    Friend Sub MetaMaintenanceTick(ByVal sender As Object, ByVal e As EventArgs)
         Static S As String = "MetaGarbageCollectionTick() "
         Static Processing As Boolean = False
         If Processing Then Exit Sub

@@ -168,9 +168,9 @@ Partial Public Class ThugLogic
 
     Public ReadOnly Property PlayerLock() As GTA.Player
         Get
-            ' The player is read inside PlayerScriptSynnc so it is not read while another holder
+            ' The player is read inside PlayerScriptSync so it is not read while another holder
             ' of that lock is running.
-            SyncLock ScriptLocking.PlayerScriptSynnc
+            SyncLock ScriptLocking.PlayerScriptSync
                 Return Me.Player
             End SyncLock
         End Get
@@ -302,7 +302,7 @@ Partial Public Class ThugLogic
                     ' it, before Meta is cleared and dropped.
                     If MetaGarbageCollectionTimer IsNot Nothing Then
                         MetaGarbageCollectionTimer.Stop()
-                        RemoveHandler MetaGarbageCollectionTimer.Tick, AddressOf MetaMaintanenceTick
+                        RemoveHandler MetaGarbageCollectionTimer.Tick, AddressOf MetaMaintenanceTick
                         MetaGarbageCollectionTimer = Nothing
                     End If
 
@@ -386,7 +386,7 @@ Partial Public Class ThugLogic
                         If Meta Is Nothing Then Meta = New _Meta(Me, PS)
                         If MetaGarbageCollectionTimer Is Nothing Then
                             MetaGarbageCollectionTimer = New GTA.Timer(4000, False)
-                            AddHandler MetaGarbageCollectionTimer.Tick, AddressOf MetaMaintanenceTick
+                            AddHandler MetaGarbageCollectionTimer.Tick, AddressOf MetaMaintenanceTick
                             MetaGarbageCollectionTimer.Start()
                         End If
                     End SyncLock

@@ -8,7 +8,7 @@ Partial Public Class ThugLogic
     Partial Friend Class _Meta
         Inherits CommonBase
 
-        Partial Friend Class _CarCrewwsMeta
+        Partial Friend Class _CarCrewsMeta
             Inherits _MetaObjects
 
             ''' <summary>
@@ -54,7 +54,7 @@ Partial Public Class ThugLogic
 
         'Clone the subclass that we want exposed
         Friend Class _CarCrews
-            Inherits _CarCrewwsMeta
+            Inherits _CarCrewsMeta
 
             ''' <summary>
             ''' Only forwards Logic and Settings to the base constructor.

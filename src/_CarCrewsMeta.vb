@@ -6,7 +6,7 @@ Partial Public Class ThugLogic
         Inherits CommonBase
 
 
-        Partial Friend Class _CarCrewwsMeta
+        Partial Friend Class _CarCrewsMeta
             Inherits _MetaObjects
 
             ''' <summary>
