@@ -589,8 +589,7 @@ Public Class PlayerLogic
         Return PlayerLock.Character.Position
       End If
     Catch ex As System.Exception
-      Dim xyz As New GTA.Vector3(0, 0, 0)
-      Return xyz
+      Return New GTA.Vector3(0, 0, 0)
     End Try
   End Function
   Friend Function GetPlayerHeading() As Single
@@ -644,8 +643,7 @@ Public Class PlayerLogic
       If NextStreetPos = Nothing Then NextStreetPos = World.GetPositionAround(FPos, Distance)
       Return NextStreetPos
     Catch ex As System.Exception
-      Dim nothingVector As GTA.Vector3
-      Return nothingVector
+      Return Nothing
     End Try
   End Function
 #End Region

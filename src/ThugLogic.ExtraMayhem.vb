@@ -225,7 +225,7 @@ Partial Public Class ThugLogic
                 ' With no known heading, the position is a random spot around the player. Its
                 ' radius runs from MinCarCrewPollRadius up to MinCarCrewPollRadius + 49, because
                 ' the upper bound is exclusive.
-                RealPosition = World.GetPositionAround(PlayerLock.Character.Position.ToGround, Single.Parse(CStr(Rand.Next(PS.MinCarCrewPollRadius, PS.MinCarCrewPollRadius + 50))))
+                RealPosition = World.GetPositionAround(PlayerLock.Character.Position.ToGround, Rand.Next(PS.MinCarCrewPollRadius, PS.MinCarCrewPollRadius + 50))
             End If
 
             If BUG Then LOG(s & "Position now = " & RealPosition.ToString, True)

@@ -240,18 +240,18 @@ Partial Public Class ThugLogic
             ' Rand.Next(1, 3) returns 1 or 2, giving an even chance of turning either way.
             Dim Change As Integer = Rand.Next(1, 3)
             If Change = 1 Then
-                Heading = (Heading + Single.Parse(Rand.Next(MinVariance, MaxVariance)))
+                Heading = (Heading + Rand.Next(MinVariance, MaxVariance))
                 ' Overflow is not wrapped around. For example, 350 + 20 = 370 is replaced by a
                 ' random heading from 1 to 49.
                 If Heading > 359 Then ' 359 is actually zero so lets test over that before we change things
-                    Heading = Single.Parse(Rand.Next(1, 50))
+                    Heading = Rand.Next(1, 50)
                 End If
             Else
-                Heading = (Heading - Single.Parse(Rand.Next(MinVariance, MaxVariance)))
+                Heading = (Heading - Rand.Next(MinVariance, MaxVariance))
                 ' Underflow is handled the same way. For example, 10 - 20 = -10 becomes a random
                 ' heading from 315 to 358.
                 If Heading < 1 Then
-                    Heading = Single.Parse(Rand.Next(315, 359))
+                    Heading = Rand.Next(315, 359)
                 End If
             End If
             Return Heading
@@ -274,9 +274,9 @@ Partial Public Class ThugLogic
             ' is meant to be added to an existing heading.
             Dim Change As Integer = Rand.Next(1, 3)
             If Change = 1 Then
-                Heading = Heading + Single.Parse(Rand.Next(1, 5))
+                Heading = Heading + Rand.Next(1, 5)
             Else
-                Heading = Heading - Single.Parse(Rand.Next(1, 5))
+                Heading = Heading - Rand.Next(1, 5)
             End If
             Return Heading
         Catch ex As System.Exception
@@ -394,7 +394,7 @@ Partial Public Class ThugLogic
             Dim MayhemOffset As Single
             ' The random mayhem distance is always added, even when the player is on foot and the
             ' speed offset stays 0.
-            MayhemOffset = Single.Parse(Rand.Next(PS.MinDistanceExtraMayhem, PS.MaxDistanceExtraMayhem))
+            MayhemOffset = Rand.Next(PS.MinDistanceExtraMayhem, PS.MaxDistanceExtraMayhem)
 
             If PS.ShowDebug OrElse PS.UseFileLog Then CON(SS & "CurPos X=" & CurPos.X.ToString & ", Y=" & CurPos.Y.ToString & ", Z=" & CurPos.Z.ToString)
 

@@ -432,8 +432,7 @@ Partial Public Class ThugLogic
                 ' An empty or missing list still yields a usable Model, so callers always get one
                 ' back.
                 LOGW(x + "ModelList is null or emtpy. Returning a bouncer...", True)
-                Dim md As New Model("M_Y_BOUNCER_02")
-                Return md
+                Return New Model("M_Y_BOUNCER_02")
             End If
 
         Catch ex As Exception
@@ -441,8 +440,7 @@ Partial Public Class ThugLogic
             CONF("[E] - " + x + ex.Message)
             CONF("[E] - " + x + "Returning a default model since something went wrong in GetRandomThugModel")
             ' Any failure falls back to the same default model rather than returning Nothing.
-            Dim md As New Model("M_Y_BOUNCER_02")
-            Return md
+            Return New Model("M_Y_BOUNCER_02")
 
         End Try
     End Function
