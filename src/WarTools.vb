@@ -312,7 +312,7 @@ Public Class WarTools
                         ' PropertyCollection is a Hashtable, so a key that appears twice throws on
                         ' Add and stops reading at the duplicate. Lookups are case-sensitive, so
                         ' "showdebug" in the file does not satisfy Settings("ShowDebug").
-                        Output.Add(TextLineSplit(0).ToString.Trim, TextLineSplit(1).ToString.Trim)
+                        Output.Add(TextLineSplit(0).Trim, TextLineSplit(1).Trim)
                     ElseIf TypeOf TypeToLoad Is ThugSettings AndAlso TypeOf TypeToLoad IsNot CivSettings AndAlso TextLine.StartsWith("Thug.") Then
                         CON(msg & "Loading Thug Setting " & TextLine)
                         TextLine = TextLine.Replace("Thug.", "")
@@ -321,12 +321,12 @@ Public Class WarTools
                             TextLineSplit(1) = TextLineSplit(1).Split(vbTab)(0)
                             TextLineSplit(1) = TextLineSplit(1).Trim  'tab removes subsequent spaces
                         End If
-                        Output.Add(TextLineSplit(0).ToString.Trim, TextLineSplit(1).ToString.Trim)
+                        Output.Add(TextLineSplit(0).Trim, TextLineSplit(1).Trim)
                     ElseIf TypeOf TypeToLoad Is CivSettings AndAlso TextLine.StartsWith("Civ.") Then
                         CON(msg & "Loading Civ Setting " & TextLine)
                         TextLine = TextLine.Replace("Civ.", "")
                         TextLineSplit = Split(TextLine, "=")
-                        Output.Add(TextLineSplit(0).ToString.Trim, TextLineSplit(1).ToString.Trim)
+                        Output.Add(TextLineSplit(0).Trim, TextLineSplit(1).Trim)
                     End If
                 Loop
 
